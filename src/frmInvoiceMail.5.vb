@@ -6,7 +6,7 @@ Partial Public Class frmInvoiceMail
     ''' into the query as a raw SQL expression for the pack column. Any failure is logged to
     ''' ErrlogCSV_Medica.txt instead of being raised.
     ''' </summary>
-    Private Sub CreateCSV_Medica(ByVal lfilename As String, ByVal lPicPack As String)
+    Private Sub CreateCSV_Quavinia(ByVal lfilename As String, ByVal lPicPack As String)
         Dim Myfile As System.IO.StreamWriter
         Myfile = Nothing
         Try

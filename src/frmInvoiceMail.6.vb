@@ -8,7 +8,7 @@ Partial Public Class frmInvoiceMail
     ''' Appends one pipe-delimited line per invoice item to lfilename. Errors are not rethrown. They
     ''' go to ErrlogText_Medica.txt with the SQL text.
     ''' </summary>
-    Private Sub CreateText_Medica(ByVal lfilename As String, ByVal lPicPack As String)
+    Private Sub CreateText_Quavinia(ByVal lfilename As String, ByVal lPicPack As String)
         Dim lstncreditnotetextfile As StreamWriter = Nothing
         Try
             ' Only mCompname and mGstin have single quotes doubled. mTableName and lPicPack are

@@ -8,7 +8,7 @@ Partial Public Class frmInvoiceMail
     ''' it as a new workbook at lfilename. If the query returns no rows, Excel is never started and
     ''' no file is written. Any exception is logged rather than raised.
     ''' </summary>
-    Private Sub CreateExcel_Medica(ByVal lfilename As String, lPicPack As String)
+    Private Sub CreateExcel_Quavinia(ByVal lfilename As String, lPicPack As String)
         Dim larray(200000, 74)
         Dim llastrow As Long
         Dim xlsheet As Microsoft.Office.Interop.Excel.Worksheet
