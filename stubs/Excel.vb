@@ -163,11 +163,23 @@ Namespace Microsoft.Office.Interop.Excel
             End If
         End Sub
 
-        Public ReadOnly Property Borders As New Borders(mRange)
+        Public ReadOnly Property Borders As Borders
+            Get
+                Return New Borders(mRange)
+            End Get
+        End Property
 
-        Public ReadOnly Property Font As New Font(mRange.Style.Font)
+        Public ReadOnly Property Font As Font
+            Get
+                Return New Font(mRange.Style.Font)
+            End Get
+        End Property
 
-        Public ReadOnly Property Interior As New Interior(mRange.Style.Fill)
+        Public ReadOnly Property Interior As Interior
+            Get
+                Return New Interior(mRange.Style.Fill)
+            End Get
+        End Property
 
         Public ReadOnly Property EntireColumn As Range
             Get
