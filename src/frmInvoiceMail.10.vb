@@ -84,6 +84,9 @@ Partial Public Class frmInvoiceMail
                 ' Any exception from Send resets it to False in the Catch.
                 completed = True
                 msg.To.Add(lReceiver)
+                If Not mccEmail.Trim = "" Then
+                    msg.CC.Add(mccEmail)
+                End If
 
                 msg.Subject = "Invoice From " & mCompname
                 msg.Body = "Please find attachment..."

@@ -4,7 +4,7 @@
 set -eu
 cd "$(dirname "$0")/.."
 export DEBIAN_FRONTEND=noninteractive
-packages="mono-complete ca-certificates-mono libgdiplus xvfb xauth postgresql postfix libnss-myhostname openssl"
+packages="mono-complete ca-certificates-mono libgdiplus xvfb xauth openbox postgresql postfix libnss-myhostname openssl"
 if ! dpkg -s $packages >/dev/null 2>&1; then
   apt-get update -q && apt-get install -y -q $packages
 fi
