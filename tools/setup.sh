@@ -20,7 +20,7 @@ fi
 # PostgreSQL behind the SQL Server stand-in: a login role, the program's database (seeded for a
 # local run) and one for the tests, each with src/Schema.sql and the text + text operator.
 read -r pgversion pgcluster pgport < <(pg_lsclusters -h | awk '{print $1, $2, $3; exit}')
-pg_ctlcluster "$pgversion" "$pgcluster" start 2>/dev/null || true
+pg_ctlcluster "$pgversion" "$pgcluster" start >/dev/null 2>&1 || true
 pgsql() { su postgres -c "psql -p $pgport -qtAc \"$1\""; }
 if [ -z "$(pgsql "select 1 from pg_roles where rolname = 'invoicemail'")" ]; then
   pgsql "create role invoicemail login password 'invoicemail'"
