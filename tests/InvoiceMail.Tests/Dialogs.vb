@@ -32,6 +32,14 @@ Friend Module Dialogs
         lTarget.GetType.GetField(lName, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).SetValue(lTarget, lValue)
     End Sub
 
+    ''' <summary>
+    ''' Removes the form's tray icon. Left to its finalizer, it would close its window after the
+    ''' display connection is gone and end the test run with an error.
+    ''' </summary>
+    Public Sub RemoveTrayIcon(ByVal lForm As frmInvoiceMail)
+        lForm.NotifyIcon.Dispose()
+    End Sub
+
     Public ReadOnly Property Here As String = Windows.Forms.Application.StartupPath
 
 End Module

@@ -2,6 +2,7 @@ Imports ClosedXML.Excel
 
 ''' <summary>Each attachment layout, written from the work table that ExportInvoice fills for invoice SB-0007.</summary>
 Public Class LayoutTests
+    Implements IDisposable
     Private Const WorkTable As String = "zzAutoMailInvTest"
     Private ReadOnly mForm As New frmInvoiceMail
     Private ReadOnly mFile As String
@@ -26,6 +27,10 @@ Public Class LayoutTests
         For Each lOld As String In Directory.GetFiles(Path.GetDirectoryName(mFile)).Concat(Directory.GetFiles(Path.Combine(Here, "ErrLog")))
             File.Delete(lOld)
         Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        RemoveTrayIcon(mForm)
     End Sub
 
     ''' <summary>Runs the writer and returns the file's lines, each split at lSeparator.</summary>

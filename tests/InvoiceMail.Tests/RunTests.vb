@@ -3,6 +3,7 @@
 ''' beside it, then Timer_Tick, which runs ExportInvoice and mails what it picks.
 ''' </summary>
 Public Class RunTests
+    Implements IDisposable
     Private Const Maildir As String = "/root/Maildir/new"
     ' Letters only: ExportInvoice strips some characters, the digit 2 among them, from the company name.
     Private ReadOnly mCompany As String = "Co" & String.Concat(Guid.NewGuid.ToString("N").Take(10).Select(Function(c) ChrW(AscW("a"c) + Convert.ToInt32(c.ToString, 16))))
@@ -22,6 +23,12 @@ Public Class RunTests
         File.WriteAllLines(Path.Combine(Here, "Email_IdCC.txt"), {"cc1@localhost", "cc2@localhost"})
     End Sub
 
+    Private ReadOnly mForms As New List(Of frmInvoiceMail)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        mForms.ForEach(AddressOf RemoveTrayIcon)
+    End Sub
+
     ''' <summary>An invoice of today for lAcno that the plain rule picks (NOP 1), then lSet applied to it.</summary>
     Private Sub Invoice(ByVal lVno As Integer, ByVal lAcno As Integer, Optional ByVal lSet As String = "")
         Exec("insert into salepurchase1 values ('" & Format(Today, "dd-MMM-yyyy") & "', 'SB', " & lVno & ", 'SB-000" & lVno & "', " & lAcno & ", 100, '', 'SB', 'A', 0, 0, 1, 0)")
@@ -34,6 +41,7 @@ Public Class RunTests
     Private Function Run(ByVal lHost As String, ByVal lFormat As String, ByVal lMailType As String, Optional ByVal lByUpload As Boolean = False) As frmInvoiceMail
         WriteSettings(lHost, lFormat, lMailType)
         Dim lForm As New frmInvoiceMail
+        mForms.Add(lForm)
         Invoke(lForm, "frmStockMail_Load", lForm, EventArgs.Empty)
         lForm.Timer.Stop()
         If lByUpload Then Invoke(lForm, "btnUpload_Click", lForm.btnUpload, EventArgs.Empty) Else Tick(lForm)

@@ -29,6 +29,7 @@ Public Class TrayTests
         SetField(lForm, "mAppRunning", False)
         Invoke(lForm, "btnCancel_Click", lForm.btnCancel, EventArgs.Empty)
         Assert.True(lForm.IsDisposed)
+        RemoveTrayIcon(lForm)
     End Sub
 
     <Fact>
@@ -39,6 +40,7 @@ Public Class TrayTests
         lForm.Timer.Enabled = False
         Assert.Equal(0, Dismissing(AddressOf lForm.AddRegistry))
         Assert.Equal("""" & Application.ExecutablePath & """", Registry.CurrentUser.OpenSubKey(RunKey).GetValue("InvoiceMailRunKeyTest"))
+        RemoveTrayIcon(lForm)
     End Sub
 
     <Fact>
@@ -47,5 +49,6 @@ Public Class TrayTests
         lForm.Timer.Enabled = False
         Assert.Equal(1, Dismissing(AddressOf lForm.OpenOutlook))
         Assert.True(lForm.IsDisposed)
+        RemoveTrayIcon(lForm)
     End Sub
 End Class
