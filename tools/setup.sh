@@ -30,7 +30,9 @@ for db in invoicemail invoicemail_test; do
     pgsql "create database $db owner invoicemail"
     PGPASSWORD=invoicemail psql -q -h 127.0.0.1 -p "$pgport" -U invoicemail -d "$db" -v ON_ERROR_STOP=1 \
       -c "create operator + (leftarg = text, rightarg = text, function = textcat)" -f src/Schema.sql
-    [ "$db" = invoicemail ] && PGPASSWORD=invoicemail psql -q -h 127.0.0.1 -p "$pgport" -U invoicemail -d "$db" -v ON_ERROR_STOP=1 -f tools/seed.sql
+    if [ "$db" = invoicemail ]; then
+      PGPASSWORD=invoicemail psql -q -h 127.0.0.1 -p "$pgport" -U invoicemail -d "$db" -v ON_ERROR_STOP=1 -f tools/seed.sql
+    fi
   fi
 done
 # The SQL Server stand-in.
