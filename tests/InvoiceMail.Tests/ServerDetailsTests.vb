@@ -23,6 +23,15 @@ Public Class ServerDetailsTests
     End Sub
 
     <Fact>
+    Public Sub ConnectLogsInWithTheSavedLogin()
+        Save("invoicemail", "invoicemail", "invoicemail")
+        File.WriteAllLines(Path.Combine(Here, "ServerName.txt"), {"localhost", "invoicemail_test"})
+        db.Close()
+        Assert.True(Module1.Connect())
+        Assert.Equal("invoicemail", gClsDA.ExecuteDataTable("select current_user").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub EmptyUserIdOrUnconfirmedPasswordWritesNoFile()
         Save("  ", "s3cret", "s3cret")
         Assert.False(File.Exists(mFile))
