@@ -58,7 +58,6 @@ Friend Class TdsConnection
             Do
                 Dim lSession As Integer
                 lMessage = ReadMessage(lType, lSession)
-                If lMessage Is Nothing Then Exit Do
                 Select Case lType
                     Case &H1 : Send(lSession, Batch(lMessage))
                     Case &H6 : Send(lSession, Done(&H20, 0))
@@ -100,7 +99,7 @@ Friend Class TdsConnection
 
     ''' <summary>
     ''' With MARS every TDS packet comes inside an SMUX DATA header of 16 bytes; SYN opens a
-    ''' session, FIN closes it, ACK moves the window. Returns Nothing when the client is gone.
+    ''' session, FIN closes it, ACK moves the window. A client that is gone ends in EndOfStreamException.
     ''' </summary>
     Private Function ReadMessage(ByRef lType As Byte, ByRef lSession As Integer) As Byte()
         If Not mMars Then Return ReadPlainMessage(lType)
