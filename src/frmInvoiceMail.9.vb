@@ -217,8 +217,9 @@ RetryExport:
                     End If
                     ' At this point mCustCode, mMailID and mAllVtype still hold the previous
                     ' customer's values, because they are set only further down. Moving those
-                    ' assignments above this block would mail the wrong customer.
-                    If System.IO.File.Exists(mFilename) And (lc <> mAlterCode Or lDT.Rows.Count = mI) Then
+                    ' assignments above this block would mail the wrong customer. mAllVtype is
+                    ' empty until an invoice of a new group has been read.
+                    If mAllVtype <> "" And (lc <> mAlterCode Or lDT.Rows.Count = mI) Then
                         mCol = New List(Of String)
                         lblMsg.Text = "Sending Mail... " & System.IO.Path.GetFileName(mFilename)
 
@@ -234,9 +235,13 @@ RetryExport:
                             End If
                         Next
 
+                        ' A group with no attachment at all sends no mail, and its invoices stay
+                        ' pending.
                         ' Outlook takes addresses separated by ';', while the SMTP senders take
                         ' ','.
-                        If mMailType.ToLower.Trim = "outlook" Then
+                        If mCol.Count = 0 Then
+                            mMail = False
+                        ElseIf mMailType.ToLower.Trim = "outlook" Then
                             mMail = MailOutLook(mCol.ToArray, mMailID.Replace(",", ";"))
                         ElseIf mDomainName.ToString().Contains("gmail") Then
                             mMail = Mail(mCol.ToArray, mMailID.Replace(";", ","), mDomainName)
@@ -435,8 +440,8 @@ RetryExport:
                 mailOk = True
 
             Else
-                ' mFilename is the last attachment written for this customer, so the log name
-                ' points to that invoice.
+                ' mFilename names the attachment of this customer's last invoice, so the log
+                ' name points to that invoice.
                 CreateTextFile("Errlog_" & Path.GetFileNameWithoutExtension(mFilename) & ".txt", "Invalid Mail ID." & vbCrLf & lStr & lReceiver)
                 mailOk = False
             End If

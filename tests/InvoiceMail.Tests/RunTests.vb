@@ -97,6 +97,21 @@ Public Class RunTests
         Assert.Equal(2, Mails(3, 3).Length)
     End Sub
 
+    <Fact>
+    Public Sub AnInvoiceWithoutAttachmentNeitherStopsTheRunNorIsMailedWithAnotherCustomer()
+        Invoice(1, 101)
+        Invoice(2, 101)
+        Invoice(3, 102)
+        Exec("update Salepurchase2 set Qty = 0 where Vno > 1")
+        Run("localhost", "", "smtp")
+        Dim lMail As String = Assert.Single(Mails(2, 5))
+        Assert.Contains("orders@citychem.localhost", lMail)
+        Assert.Equal(1, Text.RegularExpressions.Regex.Matches(lMail, "filename=").Count)
+        Assert.Contains("SB_0001_C101.csv", lMail)
+        Assert.Equal("1,2", Sent())
+        Assert.Empty(Directory.GetFiles(Path.Combine(Here, "ErrLog"), "ErrlogExportInv*"))
+    End Sub
+
     <Theory>
     <InlineData("", "Y", ".txt", "|100ML|")>
     <InlineData("", "C", ".csv", ",SUP9,103.00,")>
