@@ -125,7 +125,7 @@ Partial Public Class frmInvoiceMail
     Private Sub frmStockMail_Activated(sender As Object, e As EventArgs) Handles Me.Activated
         Me.WindowState = FormWindowState.Minimized
         ' The resize handler is called directly because setting the same state again may not raise
-        ' Resize. Every activation sends the form back to the tray.
+        ' Resize. Until the window is restored from the tray, every activation sends it back there.
         frmStockMail_Resize(sender, e)
     End Sub
     Private Sub frmInvoiceMail_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
@@ -136,9 +136,9 @@ Partial Public Class frmInvoiceMail
     End Sub
     Private Sub frmStockMail_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
 
-        ' GetProcessesByName includes this process, so the first match may be the closing instance
-        ' itself.
-        Dim p As Process() = Process.GetProcessesByName(gAppName)
+        ' Of the processes named gAppName only this one is ended: another may be an instance that
+        ' is still mailing.
+        Dim p As Process() = Process.GetProcessesByName(gAppName).Where(Function(x) x.Id = Process.GetCurrentProcess.Id).ToArray
         If p.Length > 0 Then p(0).Kill()
 
     End Sub
@@ -363,6 +363,8 @@ GetExcelPath:
         End With
     End Sub
     Private Sub NotifyIcon_MouseDoubleClick(ByVal sender As Object, ByVal e As MouseEventArgs) Handles NotifyIcon.MouseDoubleClick
+        ' A restored window stays up: activating it no longer sends it back to the tray.
+        RemoveHandler Me.Activated, AddressOf frmStockMail_Activated
         Me.Show()
         Me.WindowState = FormWindowState.Normal
         Me.BringToFront()
