@@ -126,7 +126,9 @@ Partial Public Class frmInvoiceMail
 
                 xlWrkBk.SaveAs(lfilename)
                 xlWrkBk.Close(lfilename)
+                xlWrkBk = Nothing
                 xlApp.Quit()
+                xlApp = Nothing
             End If
             lRecPointer.Close()
         Catch ex As Exception
@@ -135,8 +137,8 @@ Partial Public Class frmInvoiceMail
             CreateTextFile("ErrlogExcel_DalmeliaGST.txt", mStrsql & vbCrLf & ex.Message)
         Finally
             objFSO = Nothing
-            ' This block runs on both paths, so Excel is shut down even when an exception stopped
-            ' before Quit.
+            ' After a save both are already Nothing, so this shuts Excel down only when an exception
+            ' stopped before Quit.
             If xlWrkBk IsNot Nothing Then
                 xlWrkBk.Close()
             End If

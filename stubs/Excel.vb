@@ -54,7 +54,9 @@ Namespace Microsoft.Office.Interop.Excel
             Book.SaveAs(Filename)
         End Sub
 
+        ''' <summary>A workbook that is closed is gone: closing it again fails, as in Excel.</summary>
         Public Sub Close(Optional ByVal SaveChanges As Object = Nothing, Optional ByVal Filename As Object = Nothing)
+            If Not mOwner.Items.Contains(Me) Then Throw New COMException("The workbook has been closed.")
             If TypeOf SaveChanges Is Boolean AndAlso CBool(SaveChanges) AndAlso Filename IsNot Nothing Then
                 SaveAs(CStr(Filename))
             End If
