@@ -6,8 +6,9 @@ Partial Public Class frmInvoiceMail
     Inherits System.Windows.Forms.Form
 
     Private Sub ExportInvoice()
-' The label sits above the declarations, so a retry starts again with fresh locals and a new
-' query.
+        Dim lRetried As Boolean = False
+' The label sits above the other declarations, so a retry starts again with fresh locals and a
+' new query.
 RetryExport:
         Dim _Command As String = ""
         Dim lDRS As SqlDataReader
@@ -391,7 +392,12 @@ RetryExport:
 
         Catch ex As Exception
             CreateTextFile("ErrlogExportInv_" & Now.ToString("ddMMMyyyyHHmmssff") & ".txt", mFilename & vbCrLf & mMailID & vbCrLf & ex.Message)
-            GoTo RetryExport
+            ' A failure is retried once; one that persists ends this run, and the next tick starts
+            ' again.
+            If Not lRetried Then
+                lRetried = True
+                GoTo RetryExport
+            End If
         Finally
             mFilename = ""
             Try

@@ -112,6 +112,16 @@ Public Class RunTests
         Assert.Empty(Directory.GetFiles(Path.Combine(Here, "ErrLog"), "ErrlogExportInv*"))
     End Sub
 
+    <Fact>
+    Public Sub AnErrorThatPersistsEndsTheRunWithItsInvoicesPending()
+        Exec("update acm set name = null where code = 101")
+        Invoice(1, 101)
+        Run("localhost", "", "smtp")
+        Assert.NotEmpty(Directory.GetFiles(Path.Combine(Here, "ErrLog"), "ErrlogExportInv*"))
+        Assert.Equal("", Sent())
+        Assert.Empty(Mails(1, 0))
+    End Sub
+
     <Theory>
     <InlineData("", "Y", ".txt", "|100ML|")>
     <InlineData("", "C", ".csv", ",SUP9,103.00,")>
