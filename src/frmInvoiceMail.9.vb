@@ -259,7 +259,9 @@ RetryExport:
                                 End If
                             Next
 
-                            gClsDA.InsertUpdateDeleteRecord("update salepurchase1 set FrBr='Y' where GSTVno in( " & mAllVtype.Substring(1) & ")")
+                            ' The invoices are found by the same number the selection gave them, the
+                            ' voucher number where the GST number is empty.
+                            gClsDA.InsertUpdateDeleteRecord("update salepurchase1 set FrBr='Y' where case when GSTvno is null or GSTvno='' then convert(nvarchar(10),vno) else GSTvno end in( " & mAllVtype.Substring(1) & ")")
                         End If
                         ' This is cleared whether or not the mail went out, so the next group
                         ' starts with only its own invoice numbers.

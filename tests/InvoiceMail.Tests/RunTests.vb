@@ -81,6 +81,7 @@ Public Class RunTests
         Invoice(1, 101)
         Invoice(2, 102)
         Invoice(3, 101)
+        Invoice(4, 102, "GSTvno = ''")
         Dim lForm As frmInvoiceMail = Run(lHost, "", lMailType, lByUpload)
         Dim lMails As String() = Mails(2)
         Assert.Equal(2, lMails.Length)
@@ -90,9 +91,11 @@ Public Class RunTests
         Assert.Contains("SB_0003_C101.csv", lCity)
         Assert.DoesNotContain("C102", lCity)
         Assert.Contains("SB_0002_C102.txt", lTown)
+        ' Without a GST number the voucher number stands in for it, in the name and the mark alike.
+        Assert.Contains("4_C102.txt", lTown)
         Assert.All(lMails, Sub(m) Assert.Matches("(?i)\nCc:[^:]*cc1@localhost[^:]*cc2@localhost", m))
         Assert.Empty(Directory.GetFiles(mAttach))
-        Assert.Equal("1,2,3", Sent())
+        Assert.Equal("1,2,3,4", Sent())
         Tick(lForm)
         Assert.Equal(2, Mails(3, 3).Length)
     End Sub
