@@ -199,7 +199,7 @@ Partial Public Class frmInvoiceMail
             ' Expdt is built from the first and last two characters of Expiry. For example, an
             ' expiry starting "05" and ending "26" becomes "01-05-2026".
             mStrsql = "select E.GSTVno as billno,Convert(nvarchar,(E.vdt),103) as billdate,E.srlno as [srno],i.BarCode,i.Name as ItName," & _
-                            lPicPack & " as pack,c.Shortname as manf ,c.name as companyname,E.Batch as batchno,case when E.Expiry<>'' or E.expiry is not null then '01-'+LEFT(E.expiry,2) + '-20'+RIGHT(E.Expiry,2) else '' End as Expdt " & _
+                            lPicPack & " as pack,c.Shortname as manf ,c.name as companyname,E.Batch as batchno,case when E.Expiry<>'' and E.expiry is not null then '01-'+LEFT(E.expiry,2) + '-20'+RIGHT(E.Expiry,2) else '' End as Expdt " & _
                             ",E.Trate as Rate,E.MRP," & _
                             "convert(decimal(18,2),((E.Qty / i.unit) * E.Trate)) as itemvalue," & _
                             "convert(decimal(18,2),(E.Qty / i.unit)) as qnty," & _

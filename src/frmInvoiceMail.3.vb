@@ -103,7 +103,7 @@ Partial Public Class frmInvoiceMail
             ' fails the query, and nothing is written.
             mStrsql = "select E.GSTVno as billno,Convert(nvarchar,(E.vdt),103) as billdate,E.srlno as [srno]," & _
              "i.BarCode,i.Name as ItName," & lPicPack & " as pack,c.Shortname as manf ,c.name as companyname," & _
-             "E.Batch as batchno,case when E.Expiry<>'' or E.expiry is not null then '01-'+LEFT(E.expiry,2) + '-20'+RIGHT(E.Expiry,2) else '' End as Expdt ,E.Trate as Rate,E.MRP," & _
+             "E.Batch as batchno,case when E.Expiry<>'' and E.expiry is not null then '01-'+LEFT(E.expiry,2) + '-20'+RIGHT(E.Expiry,2) else '' End as Expdt ,E.Trate as Rate,E.MRP," & _
              "convert(decimal(18,2),((E.Qty / i.unit) * E.Trate)) as itemvalue,convert(decimal(18,2),(E.Qty / i.unit)) as qnty," & _
              "convert(decimal(18,2),(E.Fqty/ i.unit)) as fqty,(isnull(E.hsamt,0.00) + isnull(E.ScmPerAmt,0.00)) as [ScmPerAmt]," & _
              "E.Dis as cd,E.Disamt as disc ,0 as cnno,0 as cnamount,0 as [add]," & _
@@ -190,7 +190,7 @@ Partial Public Class frmInvoiceMail
         Try
             mStrsql = "select E.GSTVno as billno,Convert(nvarchar,(E.vdt),103) as billdate,E.srlno as [srno]," & _
              "i.BarCode,i.Name as ItName," & lPicPack & " as pack,c.Shortname as manf ,c.name as companyname," & _
-             "E.Batch as batchno,case when E.Expiry<>'' or E.expiry is not null then '01-'+LEFT(E.expiry,2) + '-20'+RIGHT(E.Expiry,2) else '' End as Expdt ,E.Trate as Rate,E.MRP," & _
+             "E.Batch as batchno,case when E.Expiry<>'' and E.expiry is not null then '01-'+LEFT(E.expiry,2) + '-20'+RIGHT(E.Expiry,2) else '' End as Expdt ,E.Trate as Rate,E.MRP," & _
              "convert(decimal(18,2),((E.Qty / i.unit) * E.Trate)) as itemvalue,convert(decimal(18,2),(E.Qty / i.unit)) as qnty," & _
              "convert(decimal(18,2),(E.Fqty/ i.unit)) as fqty,(isnull(E.hsamt,0.00) + isnull(E.ScmPerAmt,0.00)) as [ScmPerAmt]," & _
              "E.Dis as cd,E.Disamt as disc ,0 as cnno,0 as cnamount,0 as [add]," & _

@@ -24,7 +24,7 @@ Partial Public Class frmInvoiceMail
             ' 0 are left out.
             mStrsql = "select E.GSTVno as billno,Convert(nvarchar,(E.vdt),103) as billdate,E.srlno as [srno],i.BarCode,i.Name as ItName," & _
                        lPicPack & " as pack,c.Shortname as manf ,c.name as companyname,E.Batch as batchno," & _
-                       "case when E.Expiry<>'' or E.expiry is not null then '01-'+LEFT(E.expiry,2) + '-20'+RIGHT(E.Expiry,2) else '' End as Expdt ," & _
+                       "case when E.Expiry<>'' and E.expiry is not null then '01-'+LEFT(E.expiry,2) + '-20'+RIGHT(E.Expiry,2) else '' End as Expdt ," & _
                        "E.Trate as Rate,E.MRP,convert(decimal(18,2),((E.Qty / i.unit) * E.Trate)) as itemvalue,convert(decimal(18,2),(E.Qty / i.unit)) as qnty,convert(decimal(18,2),(E.Fqty/ i.unit)) as fqty," & _
                        "(isnull(E.hsamt,0.00) + isnull(E.ScmPerAmt,0.00)) as [ScmPerAmt],E.Dis as cd,E.Disamt as disc ,0 as cnno,0 as cnamount,0 as [add]," & _
                        "(select convert(decimal(18,2),round(sum(netamt+taxamt),0)) from " & mTableName & ") as InvNetAmt," & _

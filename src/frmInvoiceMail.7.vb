@@ -31,7 +31,7 @@ Partial Public Class frmInvoiceMail
                         ",0 as CNote,c.Shortname as MfgrNick,c.name as Manufacturer" & _
                         ",i.Barcode as PrCode ,i.name as Prname," & lPicPack & " as pack" & _
                         ",'SALE' as MyType,'' as MyMode,E.Batch1 as BatchNo" & _
-                        ",case when E.Expiry<>'' or E.expiry is not null then '01-'+LEFT(E.expiry,2) + '-20'+RIGHT(E.Expiry,2) else '' End as Expdt " & _
+                        ",case when E.Expiry<>'' and E.expiry is not null then '01-'+LEFT(E.expiry,2) + '-20'+RIGHT(E.Expiry,2) else '' End as Expdt " & _
                         ",convert(int,E.Qty / i.unit) as qty,convert(int,E.Fqty/ i.unit) as fqty" & _
                         ",convert(decimal(18,2),(E.ScmPerAmt+E.hsamt)) as SchQtyAdjInAmt" & _
                         ",E.Trate as Rate ,E.NetAmt as GrsAmt" & _

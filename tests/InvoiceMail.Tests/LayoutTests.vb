@@ -33,10 +33,17 @@ Public Class LayoutTests
         RemoveTrayIcon(mForm)
     End Sub
 
-    ''' <summary>Runs the writer and returns the file's lines, each split at lSeparator.</summary>
+    ''' <summary>Runs the writer on a new file and returns its lines, each split into fields at lSeparator.</summary>
     Private Function Lines(ByVal lExt As String, ByVal lSeparator As Char, ByVal lWriter As String, ParamArray lArgs As Object()) As String()()
+        File.Delete(mFile & lExt)
         Invoke(mForm, lWriter, New Object() {mFile & lExt}.Concat(lArgs).ToArray)
-        Return File.ReadAllLines(mFile & lExt).Select(Function(l) l.Split(lSeparator)).ToArray
+        Dim lLines As New List(Of String())
+        Using lParser As New FileIO.TextFieldParser(mFile & lExt) With {.Delimiters = {lSeparator}, .TrimWhiteSpace = False}
+            While Not lParser.EndOfData
+                lLines.Add(lParser.ReadFields)
+            End While
+        End Using
+        Return lLines.ToArray
     End Function
 
     Private Function Sheet(ByVal lWriter As String, ParamArray lArgs As Object()) As IXLWorksheet
@@ -143,6 +150,18 @@ Public Class LayoutTests
         Assert.Equal({"T", "BR9", "Test Co", "UPC10", "10", "O`Brien Syrup", "100ML", "Acme Labs", "B7-1", "01052026", "40.00", "45.50", "60.00", "", ""}, lRow.Take(15))
         Assert.Equal(2, Val(lRow(15)))
         Assert.Equal({"6.00", "5.46", "0", "0", "6.00", "5.46", "", "", "3004"}, lRow.Skip(22))
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyExpiryGivesAnEmptyExpiryDate()
+        Exec("update " & WorkTable & " set Expiry = ''")
+        Assert.Equal("", Lines(".csv", ","c, "CreateCSV_DalmeliaGST", "SB7", "i.pack")(1)(9))
+        Assert.Equal("", Lines(".txt", "|"c, "CreateText_DalmeliaGST", "SB7", "i.pack")(0)(9))
+        Assert.Equal("", Lines(".csv", ","c, "CreateCSV_BradelixFinal", "SB7", "i.pack")(1)(9))
+        Assert.Equal("", Sheet("CreateExcel_DalmeliaGST", "SB7", "i.pack").Cell("J2").GetString)
+        Assert.Equal("", Lines(".csv", ","c, "CreateCSV_Quavinia", "i.pack")(1)(30))
+        Assert.Equal("", Lines(".txt", "|"c, "CreateText_Quavinia", "i.pack")(0)(30))
+        Assert.Equal("", Lines(".csv", ","c, "CreateCSV_Alnodor", "SB7", "SUP1", "City Chemists", "C101", "i.pack", "1")(1)(41))
     End Sub
 
     <Fact>
