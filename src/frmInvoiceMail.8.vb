@@ -99,7 +99,7 @@ Partial Public Class frmInvoiceMail
                 oWriter = My.Computer.FileSystem.OpenTextFileWriter(lfilename, True, System.Text.Encoding.ASCII)
                 ' Column names are matched to data by position. Any change here must keep the same
                 ' order as the fields appended below.
-                mStr = "SUPPLIER, BILL NO., DATE, COMPANY, CODE, BARCODE, ITEM NAME, PACK, BATCH, EXPIRY, QTY, F.QTY, HALFP, FTRATE, SRATE, MRP, DIS, EXCISE, VAT, ADNLVAT, AMOUNT, LOCALCENT, SCM1, SCM2, SCMPER, CUSTCODE, INVDAY, INVMONTH, INVYEAR, EXPDAY, EXPMONTH, EXPYEAR, SUPPCODE, INV.AMT, CGST, SGST, IGST, INV.AMT, HSNCode, CGSTAmt, SGSTAmt, IGSTAmt, EXPDT, CUSTORDNO"
+                mStr = "SUPPLIER, BILL NO., DATE, COMPANY, CODE, BARCODE, ITEM NAME, PACK, BATCH, EXPIRY, QTY, F.QTY, HALFP, FTRATE, SRATE, MRP, DIS, EXCISE, VAT, ADNLVAT, AMOUNT, LOCALCENT, SCM1, SCM2, SCMPER, CUSTCODE, INVDAY, INVMONTH, INVYEAR, EXPDAY, EXPMONTH, EXPYEAR, SUPPCODE, INV.AMT, CGST, SGST, IGST, HSNCode, CGSTAmt, SGSTAmt, IGSTAmt, EXPDT, CUSTORDNO"
                 oWriter.WriteLine(mStr)
                 While mSqlSt.Read
                     mStr = lCustName
@@ -150,8 +150,8 @@ Partial Public Class frmInvoiceMail
                     mStr &= "," & IIf(Val(mSqlSt!sgst) = 0, 0, mSqlSt!sgst)
                     mStr &= "," & IIf(Val(mSqlSt!igst) = 0, 0, mSqlSt!igst)
                     mStr &= "," & mSqlSt!hsncode
-                    mStr &= "," & IIf(Val(mSqlSt!SgstAmt) = 0, 0, mSqlSt!SgstAmt)
                     mStr &= "," & IIf(Val(mSqlSt!cgstAmt) = 0, 0, mSqlSt!cgstAmt)
+                    mStr &= "," & IIf(Val(mSqlSt!SgstAmt) = 0, 0, mSqlSt!SgstAmt)
                     mStr &= "," & IIf(Val(mSqlSt!IgstAmt) = 0, 0, mSqlSt!IgstAmt)
                     mStr &= "," & mSqlSt!Expdt
                     ' CUSTORDNO is always 0.

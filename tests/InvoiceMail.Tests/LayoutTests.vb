@@ -153,6 +153,15 @@ Public Class LayoutTests
     End Sub
 
     <Fact>
+    Public Sub CreateCSV_Alnodor()
+        Exec("update " & WorkTable & " set SGSTAmt = 4.00")
+        Dim lRows = Lines(".csv", ","c, "CreateCSV_Alnodor", "SB7", "SUP1", "City Chemists", "C101", "i.pack", "1")
+        Dim lHeader As List(Of String) = lRows(0).Select(Function(h) h.Trim).ToList
+        Assert.Equal(lHeader.Count, lRows(1).Length)
+        Assert.Equal({"103.00", "3004", "5.46", "4.00", "01-05-2026", "0"}, {"INV.AMT", "HSNCode", "CGSTAmt", "SGSTAmt", "EXPDT", "CUSTORDNO"}.Select(Function(h) lRows(1)(lHeader.IndexOf(h))))
+    End Sub
+
+    <Fact>
     Public Sub AnEmptyExpiryGivesAnEmptyExpiryDate()
         Exec("update " & WorkTable & " set Expiry = ''")
         Assert.Equal("", Lines(".csv", ","c, "CreateCSV_DalmeliaGST", "SB7", "i.pack")(1)(9))
