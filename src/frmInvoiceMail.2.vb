@@ -241,10 +241,10 @@ Partial Public Class frmInvoiceMail
                     lgRow = lgRow & "," & rsG("billdate")
                     lgRow = lgRow & "," & rsG("srno")
                     lgRow = lgRow & "," & rsG("BarCode")
-                    lgRow = lgRow & "," & rsG("ItName")
-                    lgRow = lgRow & "," & rsG("pack")
+                    lgRow = lgRow & "," & CsvField(rsG("ItName"))
+                    lgRow = lgRow & "," & CsvField(rsG("pack"))
                     lgRow = lgRow & "," & rsG("manf").ToString
-                    lgRow = lgRow & "," & rsG("companyname")
+                    lgRow = lgRow & "," & CsvField(rsG("companyname"))
                     lgRow = lgRow & "," & rsG("batchno")
                     lgRow = lgRow & "," & rsG("Expdt")
                     lgRow = lgRow & "," & rsG("Rate")
@@ -279,8 +279,8 @@ Partial Public Class frmInvoiceMail
                     lgRow = lgRow & "," & rsG("gstin")
                     lgRow = lgRow & "," & rsG("ewbno")
 
-                    ' Fields are joined without quoting. Apostrophes anywhere in the line become
-                    ' backticks.
+                    ' Names and pack are quoted when they hold a comma, a quote or a line break.
+                    ' Apostrophes anywhere in the line become backticks.
                     lgRow = Replace(lgRow, "'", "`")
                     stream2.WriteLine(lgRow)
                 Loop

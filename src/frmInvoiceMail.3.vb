@@ -131,10 +131,10 @@ Partial Public Class frmInvoiceMail
                     ln = ln & "," & LDr("billdate")
                     ln = ln & "," & LDr("srno")
                     ln = ln & "," & LDr("BarCode")
-                    ln = ln & "," & LDr("ItName")
-                    ln = ln & "," & LDr("pack")
+                    ln = ln & "," & CsvField(LDr("ItName"))
+                    ln = ln & "," & CsvField(LDr("pack"))
                     ln = ln & "," & LDr("manf").ToString
-                    ln = ln & "," & LDr("companyname")
+                    ln = ln & "," & CsvField(LDr("companyname"))
                     ln = ln & "," & LDr("batchno")
                     ln = ln & "," & LDr("Expdt")
                     ln = ln & "," & LDr("Rate")

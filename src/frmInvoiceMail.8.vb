@@ -37,9 +37,9 @@ Partial Public Class frmInvoiceMail
                     mStr &= "," & mSqlSt!BranchName
                     mStr &= "," & mSqlSt!CompUPC
                     mStr &= "," & mSqlSt!Itemc
-                    mStr &= "," & mSqlSt!ItName
-                    mStr &= "," & mSqlSt!pack
-                    mStr &= "," & mSqlSt!CompName
+                    mStr &= "," & CsvField(mSqlSt!ItName)
+                    mStr &= "," & CsvField(mSqlSt!pack)
+                    mStr &= "," & CsvField(mSqlSt!CompName)
                     mStr &= "," & mSqlSt!Batch1.ToString
                     mStr &= "," & mSqlSt!Expiry
                     mStr &= "," & mSqlSt!FTRate
@@ -106,11 +106,11 @@ Partial Public Class frmInvoiceMail
                     ' The bill number column holds the GST voucher number, not lSmark.
                     mStr &= "," & mSqlSt!GSTvno
                     mStr &= "," & mSqlSt!vdt
-                    mStr &= "," & mSqlSt!CompName
+                    mStr &= "," & CsvField(mSqlSt!CompName)
                     mStr &= "," & mSqlSt!Itemc
                     mStr &= "," & mSqlSt!BarCode
-                    mStr &= "," & mSqlSt!ItName
-                    mStr &= "," & mSqlSt!pack
+                    mStr &= "," & CsvField(mSqlSt!ItName)
+                    mStr &= "," & CsvField(mSqlSt!pack)
                     mStr &= "," & mSqlSt!Batch1.ToString
                     mStr &= "," & mSqlSt!Expiry
                     mStr &= "," & mSqlSt!qty

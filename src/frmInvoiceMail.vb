@@ -188,6 +188,16 @@ Partial Public Class frmInvoiceMail
         File.WriteAllText(mDir & "\" & lFileName, lErrMessage)
     End Sub
 
+    ''' <summary>
+    ''' A value as one CSV field: in double quotes, with its own quotes doubled, when it holds a
+    ''' comma, a quote or a line break.
+    ''' </summary>
+    Private Function CsvField(ByVal lValue As Object) As String
+        Dim lText As String = lValue.ToString
+        If lText.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return lText
+        Return """" & lText.Replace("""", """""") & """"
+    End Function
+
     Private Sub CreateCSV(ByVal lfilename As String, ByVal lSmark As String, ByVal lSuppcode As String, ByVal lCustName As String, ByVal lCustAltercode As String, ByVal lPicPack As String, ByVal lSbtype As String)
         Dim objWriter As StreamWriter = Nothing
         Try
@@ -221,11 +231,11 @@ Partial Public Class frmInvoiceMail
                     lStr = lCustName
                     lStr = lStr + "," & lRow("GSTvno")
                     lStr = lStr + "," & lRow("vdt")
-                    lStr = lStr + "," & lRow("CompName")
+                    lStr = lStr + "," & CsvField(lRow("CompName"))
                     lStr = lStr + "," & lRow("Itemc")
                     lStr = lStr + "," & lRow("BarCode")
-                    lStr = lStr + "," & lRow("ItName")
-                    lStr = lStr + "," & lRow("pack")
+                    lStr = lStr + "," & CsvField(lRow("ItName"))
+                    lStr = lStr + "," & CsvField(lRow("pack"))
                     lStr = lStr + "," & lRow("Batch1").ToString
                     lStr = lStr + "," & lRow("Expiry")
                     lStr = lStr + "," & lRow("qty")

@@ -174,6 +174,28 @@ Public Class LayoutTests
     End Sub
 
     <Fact>
+    Public Sub CommasInNamesStayInsideTheirFields()
+        Exec("update Item set Name = 'Syrup, Cherry', pack = '100ML, PET'")
+        Exec("update Company set Name = 'Acme, Labs'")
+        Exec("update acm set Name = 'City, Chemists'")
+        Dim lRows = Lines(".csv", ","c, "CreateCSV", "SB7", "SUP1", "City Chemists", "C101", "i.pack", "4")
+        Assert.Equal({"Acme, Labs", "10", "BC10", "Syrup, Cherry", "100ML, PET", "B7-1"}, lRows(1).Skip(3).Take(6))
+        lRows = Lines(".csv", ","c, "CreateCSV_BradelixFinal", "SB7", "i.pack")
+        Assert.Equal({"Syrup, Cherry", "100ML, PET", "ACME", "Acme, Labs", "B7"}, lRows(1).Skip(4).Take(5))
+        Assert.Equal(lRows(0).Length, lRows(1).Length)
+        lRows = Lines(".csv", ","c, "CreateCSV_DalmeliaGST", "SB7", "i.pack")
+        Assert.Equal({"Syrup, Cherry", "100ML, PET", "ACME", "Acme, Labs", "B7"}, lRows(1).Skip(4).Take(5))
+        lRows = Lines(".csv", ","c, "CreateCSV_Quavinia", "i.pack")
+        Assert.Equal({"City, Chemists", "North"}, lRows(1).Skip(3).Take(2))
+        Assert.Equal({"Acme, Labs", "BC10", "Syrup, Cherry", "100ML, PET", "SALE"}, lRows(1).Skip(23).Take(5))
+        Assert.Equal(lRows(0).Length, lRows(1).Length)
+        lRows = Lines(".csv", ","c, "CreateCSV_AlnodorAICOD", "SB7", "SUP1", "City Chemists", "C101", "i.pack", "1", "Pune", "16122026")
+        Assert.Equal({"Syrup, Cherry", "100ML, PET", "Acme, Labs", "B7-1"}, lRows(1).Skip(5).Take(4))
+        lRows = Lines(".csv", ","c, "CreateCSV_Alnodor", "SB7", "SUP1", "City Chemists", "C101", "i.pack", "1")
+        Assert.Equal({"Acme, Labs", "10", "BC10", "Syrup, Cherry", "100ML, PET", "B7-1"}, lRows(1).Skip(3).Take(6))
+    End Sub
+
+    <Fact>
     Public Sub FailingStatementLeavesItsSqlInTheLayoutsErrlog()
         SetField(mForm, "mTableName", "zzNoSuchTable")
         Invoke(mForm, "CreateCSV", mFile & ".csv", "SB7", "SUP1", "City Chemists", "C101", "i.pack", "1")
