@@ -16,7 +16,7 @@ Public Class RunTests
         Exec("update control set compname1 = '" & mCompany & "'")
         Exec("insert into Ldgr values ('SB', 'S/B-')")
         Exec("insert into acm values (101, 'CL', 'C101', 'City Chemists', 1, 30, 'GSTIN-C', '', 'orders@citychem.localhost', 'C', '1')")
-        Exec("insert into acm values (102, 'CL', 'C102', 'Town Medicals', 1, 15, 'GSTIN-D', '', 'buyer@townmed.localhost', 'Y', '1')")
+        Exec("insert into acm values (102, 'CL', 'C102', 'Town Medicals', 1, 15, 'GSTIN-D', '', 'buyer@town-med2.localhost', 'Y', '1')")
         For Each lDir As String In {mAttach, mOutbox, Path.Combine(Here, "ErrLog")}
             If Directory.Exists(lDir) Then Directory.Delete(lDir, True)
         Next
@@ -86,7 +86,7 @@ Public Class RunTests
         Dim lMails As String() = Mails(2)
         Assert.Equal(2, lMails.Length)
         Dim lCity As String = Assert.Single(lMails, Function(m) m.Contains("orders@citychem.localhost"))
-        Dim lTown As String = Assert.Single(lMails, Function(m) m.Contains("buyer@townmed.localhost"))
+        Dim lTown As String = Assert.Single(lMails, Function(m) m.Contains("buyer@town-med2.localhost"))
         Assert.Contains("SB_0001_C101.csv", lCity)
         Assert.Contains("SB_0003_C101.csv", lCity)
         Assert.DoesNotContain("C102", lCity)
@@ -133,7 +133,7 @@ Public Class RunTests
     <InlineData("ALNODOR", "C", ".csv", "H,1.0,SB7,")>
     <InlineData("DALMELIA", "E", ".xlsx", "PK")>
     Public Sub RejectedAddressSendsNothingAndKeepsTheLayoutsAttachment(ByVal lFormat As String, ByVal lInvexport As String, ByVal lExt As String, ByVal lText As String)
-        Exec("update acm set Email = 'nobody-at-nowhere', invexport = '" & lInvexport & "' where code = 101")
+        Exec("update acm set Email = '(nobody@nowhere.localhost)', invexport = '" & lInvexport & "' where code = 101")
         Exec("insert into modulename values ('SUPPCODEFORCSV', '', 9, 0)")
         Exec("update Item set pack = '100ML'")
         Invoice(7, 101)
