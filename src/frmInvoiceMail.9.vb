@@ -308,8 +308,8 @@ RetryExport:
 
                     gClsDA.InsertUpdateDeleteRecord(_Command)
 
-                    mCustName = Regex.Replace(lDT.Rows(mI)("custname"), "[;/:*?<>|&'{2,}]", "-")
-                    mCompname = Regex.Replace(mCompname.Replace(" ", "-"), "[;/:*?<>|&'{2,}]", "")
+                    mCustName = Regex.Replace(lDT.Rows(mI)("custname"), "[;/:*?<>|&'{,}]", "-")
+                    mCompname = Regex.Replace(mCompname.Replace(" ", "-"), "[;/:*?<>|&'{,}]", "")
 
                     mMailID = Regex.Replace(lDT.Rows(mI)("emailId").ToString, "[\/:*?<>|&'\s+]", "")
 

@@ -5,8 +5,8 @@
 Public Class RunTests
     Implements IDisposable
     Private Const Maildir As String = "/root/Maildir/new"
-    ' Letters only: ExportInvoice strips some characters, the digit 2 among them, from the company name.
-    Private ReadOnly mCompany As String = "Co" & String.Concat(Guid.NewGuid.ToString("N").Take(10).Select(Function(c) ChrW(AscW("a"c) + Convert.ToInt32(c.ToString, 16))))
+    ' A digit and letters: ExportInvoice strips some punctuation from the company name, and keeps these.
+    Private ReadOnly mCompany As String = "Co2" & String.Concat(Guid.NewGuid.ToString("N").Take(10).Select(Function(c) ChrW(AscW("a"c) + Convert.ToInt32(c.ToString, 16))))
     Private ReadOnly mAttach As String = Path.Combine(Here, "AttachFile")
     Private ReadOnly mOutbox As String = Path.Combine(Here, "Outbox")
 
