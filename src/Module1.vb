@@ -74,6 +74,7 @@ ErrHandler:
             Case 53
                 Exit Sub
             Case Else
+                If reader IsNot Nothing Then reader.Close()
                 MsgBox(Err.Number & " " & Err.Description)
         End Select
     End Sub

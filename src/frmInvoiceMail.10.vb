@@ -250,6 +250,7 @@ GetExcelPath:
                 mSr = My.Computer.FileSystem.OpenTextFileReader(My.Application.Info.DirectoryPath & "\Interval.txt")
                 mDayDiff = mSr.ReadLine()
                 mMailType = mSr.ReadLine()
+                mSr.Close()
                 If mMailType = Nothing Then
                     mMailType = "$$$$"
                 End If

@@ -11,7 +11,7 @@ Partial Public Class frmInvoiceMail
     ''' logged rather than raised.
     ''' </summary>
     Private Sub CreateExcel(ByVal lfilename As String, ByVal lSmark As String, ByVal lCustName As String, ByVal lCustAltercode As String, ByVal lPicPack As String, ByVal lSbtype As String)
-        Dim rsG As SqlDataReader
+        Dim rsG As SqlDataReader = Nothing
         Dim lAppExcel As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim lBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim lSheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
@@ -154,6 +154,7 @@ Partial Public Class frmInvoiceMail
             ' The log holds the full SQL text along with the error message.
             CreateTextFile("ErrlogExcel.txt", mStrsql & vbCrLf + ex.Message)
         Finally
+            If rsG IsNot Nothing Then rsG.Close()
 
             ' If setup failed, lBook or lAppExcel may still be Nothing. The empty Catch then
             ' swallows the error and skips the remaining cleanup calls.
@@ -190,7 +191,7 @@ Partial Public Class frmInvoiceMail
     ''' </summary>
     Private Sub CreateCSV_BradelixFinal(ByVal lfilename As String, ByVal lSmark As String, ByVal lPicPack As String)
         Dim stream2 As StreamWriter = Nothing
-        Dim rsG As SqlDataReader
+        Dim rsG As SqlDataReader = Nothing
         Dim lgRow As String
 
 
@@ -291,6 +292,7 @@ Partial Public Class frmInvoiceMail
         Catch ex As Exception
             CreateTextFile("Errlog_DalmeliaGST.txt", mStrsql & vbCrLf + ex.Message)
         Finally
+            If rsG IsNot Nothing Then rsG.Close()
             If stream2 IsNot Nothing Then
                 stream2.Close()
             End If

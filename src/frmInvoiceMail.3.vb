@@ -85,6 +85,7 @@ Partial Public Class frmInvoiceMail
             ' signal. Lines written before the failure stay in the file.
             CreateTextFile("ErrlogText.txt", mStrsql & vbNewLine & ex.Message)
         Finally
+            If LDr IsNot Nothing Then LDr.Close()
             ' Closing here flushes whatever was written even when a later row failed.
             If lsw IsNot Nothing Then lsw.Close()
         End Try
@@ -96,6 +97,7 @@ Partial Public Class frmInvoiceMail
     ''' </summary>
     Private Sub CreateCSV_DalmeliaGST(ByVal lfilename As String, ByVal lSmark As String, ByVal lPicPack As String)
         Dim lsw As StreamWriter = Nothing
+        Dim LDr As SqlDataReader = Nothing
         Try
             ' Expdt is built as '01-' + the first two expiry characters + '-20' + the last two.
             ' For example, '0926' gives '01-09-2026'. itemvalue is (Qty/unit)*Trate at two
@@ -115,7 +117,6 @@ Partial Public Class frmInvoiceMail
             "isnull(E.HSNCode,'') as [HSNCode] ,'" & Replace(mGstin, "'", "''") & "' as gstin,'' as ewbno  from (" & mTableName & " E inner join Item i on E.Itemc = i.Code)" & _
             " inner join Company c on i.CompCode = c.Code where E.qty+E.fqty > 0 Order By E.Srlno "
 
-            Dim LDr As SqlDataReader = Nothing
             LDr = gClsDA.GetRecords(mStrsql)
             If LDr.HasRows Then
                 lsw = My.Computer.FileSystem.OpenTextFileWriter(lfilename, True, System.Text.Encoding.ASCII)
@@ -175,6 +176,7 @@ Partial Public Class frmInvoiceMail
             ' This layout logs to its own file, unlike the two pipe layouts.
             CreateTextFile("Errlog_DalmeliaGST.txt", mStrsql & vbNewLine & ex.Message)
         Finally
+            If LDr IsNot Nothing Then LDr.Close()
             If lsw IsNot Nothing Then lsw.Close()
         End Try
     End Sub
@@ -251,6 +253,7 @@ Partial Public Class frmInvoiceMail
         Catch ex As Exception
             CreateTextFile("ErrlogText.txt", mStrsql & vbNewLine & ex.Message)
         Finally
+            If LDr IsNot Nothing Then LDr.Close()
             If lsw IsNot Nothing Then lsw.Close()
         End Try
     End Sub

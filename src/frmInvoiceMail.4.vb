@@ -5,7 +5,7 @@ Partial Public Class frmInvoiceMail
 
     Private Sub CreateExcel_DalmeliaGST(ByVal lfilename As String, ByVal lSmark As String, ByVal lPicPack As String)
         Dim mRowIndex As Long, mColCnt As Long
-        Dim lRecPointer As SqlDataReader
+        Dim lRecPointer As SqlDataReader = Nothing
         Dim xlApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim xlWrkBk As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim xlWrkSheet1 As Microsoft.Office.Interop.Excel.Worksheet = Nothing
@@ -136,6 +136,7 @@ Partial Public Class frmInvoiceMail
             ' tell that the export failed.
             CreateTextFile("ErrlogExcel_DalmeliaGST.txt", mStrsql & vbCrLf & ex.Message)
         Finally
+            If lRecPointer IsNot Nothing Then lRecPointer.Close()
             objFSO = Nothing
             ' After a save both are already Nothing, so this shuts Excel down only when an exception
             ' stopped before Quit.

@@ -9,8 +9,8 @@ Partial Public Class frmInvoiceMail
     Private Sub CreateCSV_Quavinia(ByVal lfilename As String, ByVal lPicPack As String)
         Dim Myfile As System.IO.StreamWriter
         Myfile = Nothing
+        Dim lrd As SqlClient.SqlDataReader = Nothing
         Try
-            Dim lrd As SqlClient.SqlDataReader
             Dim Inputstr As String
             ' Company name and GSTIN have single quotes doubled so they stay inside their SQL
             ' literals. TotInvAmt sums the whole table, so every row carries the same invoice
@@ -133,6 +133,7 @@ Partial Public Class frmInvoiceMail
             ' statement can be rerun.
             CreateTextFile("ErrlogCSV_Medica.txt", mStrsql & vbCrLf & ex.Message)
         Finally
+            If lrd IsNot Nothing Then lrd.Close()
             ' Myfile is still Nothing when the query returned no rows or failed before the file
             ' was opened.
             If Myfile IsNot Nothing Then

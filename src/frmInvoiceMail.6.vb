@@ -10,6 +10,7 @@ Partial Public Class frmInvoiceMail
     ''' </summary>
     Private Sub CreateText_Quavinia(ByVal lfilename As String, ByVal lPicPack As String)
         Dim lstncreditnotetextfile As StreamWriter = Nothing
+        Dim lMasterRs As SqlDataReader = Nothing
         Try
             ' Only mCompname and mGstin have single quotes doubled. mTableName and lPicPack are
             ' inserted as raw SQL text, so lPicPack must be a valid column expression and
@@ -27,7 +28,6 @@ Partial Public Class frmInvoiceMail
                       "Company c on i.CompCode = c.Code inner join acm a with(nolock) on a.code=E.Acno and a.Slcd='CL' " &
                       " left join Master ar with(nolock) on a.area=ar.code and ar.slcd='AR' left join AcmExtra ae with(nolock) on ae.Code=a.code and ae.slcd='CL' " &
                       " left join Rack r with(nolock) on (i.Location=r.Rack) where E.qty+E.fqty > 0 Order By r.Row,r.Rack "
-            Dim lMasterRs As SqlDataReader
             Dim lstr As String
             lMasterRs = gClsDA.GetRecords(mStrsql)
             ' The file is opened only when rows exist, so an invoice with no qualifying items
@@ -123,6 +123,7 @@ Partial Public Class frmInvoiceMail
             ' closed in Finally.
             CreateTextFile("ErrlogText_Medica.txt", mStrsql & vbCrLf & ex.Message)
         Finally
+            If lMasterRs IsNot Nothing Then lMasterRs.Close()
             If lstncreditnotetextfile IsNot Nothing Then
                 lstncreditnotetextfile.Close()
             End If

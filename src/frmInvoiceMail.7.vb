@@ -16,6 +16,7 @@ Partial Public Class frmInvoiceMail
         Dim ObjExcel As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim objWorksheet1 As Microsoft.Office.Interop.Excel.Worksheet = Nothing
         Dim ojb = Nothing
+        Dim pdrStocks As SqlDataReader = Nothing
         Try
             ' Single quotes are doubled only for mCompname and mGstin, because they sit inside SQL
             ' string literals. mTableName and lPicPack are pasted in unchanged, so they must
@@ -59,7 +60,6 @@ Partial Public Class frmInvoiceMail
                         " left join Master ar with(nolock) on a.area=ar.code and ar.slcd='AR' left join AcmExtra ae with(nolock) on ae.Code=a.code and ae.slcd='CL' " & _
                         " left join Rack r with(nolock) on (i.Location=r.Rack) where E.qty+E.fqty > 0 Order By r.Row,r.Rack "
 
-            Dim pdrStocks As SqlDataReader
             pdrStocks = gClsDA.GetRecords(mStrSql)
             Dim Myendcolumn As String
             Myendcolumn = "BR"
@@ -201,6 +201,7 @@ Partial Public Class frmInvoiceMail
             ' again by hand.
             Call CreateTextFile("ErrlogExcel_Medica.txt", mStrSql + vbCrLf + ex.Message)
         Finally
+            If pdrStocks IsNot Nothing Then pdrStocks.Close()
             ojb = Nothing
 
             ' After a successful save both objects are already Nothing. This cleanup only acts

@@ -7,7 +7,7 @@ Partial Public Class frmInvoiceMail
     ''' column positions.
     ''' </summary>
     Private Sub CreateCSV_AlnodorAICOD(ByVal lfilename As String, ByVal lSmark As String, ByVal lSuppcode As String, ByVal lCustName As String, ByVal lCustAltercode As String, ByVal lPicPack As String, ByVal lSbtype As String, ByVal lState As String, ByVal ldate As String)
-        Dim mSqlSt As SqlDataReader
+        Dim mSqlSt As SqlDataReader = Nothing
         Dim oWriter As System.IO.StreamWriter = Nothing
         Dim mStr As String = ""
         Try
@@ -75,6 +75,7 @@ Partial Public Class frmInvoiceMail
         Catch ex As Exception
             CreateTextFile("ErrlogCSVBradelix1.txt", mStrsql + vbCrLf + ex.Message)
         Finally
+            If mSqlSt IsNot Nothing Then mSqlSt.Close()
             ' The writer is closed even after an error, so records written before the failure are
             ' flushed to the file.
             If oWriter IsNot Nothing Then oWriter.Close()
@@ -86,7 +87,7 @@ Partial Public Class frmInvoiceMail
     ''' above zero, in serial-number order.
     ''' </summary>
     Private Sub CreateCSV_Alnodor(ByVal lfilename As String, ByVal lSmark As String, ByVal lSuppcode As String, ByVal lCustName As String, ByVal lCustAltercode As String, ByVal lPicPack As String, ByVal lSbtype As String)
-        Dim mSqlSt As SqlDataReader
+        Dim mSqlSt As SqlDataReader = Nothing
         Dim oWriter As System.IO.StreamWriter = Nothing
         Dim mStr As String
         Try
@@ -164,6 +165,7 @@ Partial Public Class frmInvoiceMail
         Catch ex As Exception
             CreateTextFile("ErrlogCSVBradelix.txt", mStrsql + vbCrLf + ex.Message)
         Finally
+            If mSqlSt IsNot Nothing Then mSqlSt.Close()
             If oWriter IsNot Nothing Then oWriter.Close()
         End Try
     End Sub

@@ -449,7 +449,8 @@ RetryExport:
 
             Else
                 ' mFilename names the attachment of this customer's last invoice, so the log
-                ' name points to that invoice.
+                ' name points to that invoice. The log lists the attachments that were not sent.
+                lStr = String.Concat(lFileName.Select(Function(f) Path.GetFileName(f) & vbCrLf))
                 CreateTextFile("Errlog_" & Path.GetFileNameWithoutExtension(mFilename) & ".txt", "Invalid Mail ID." & vbCrLf & lStr & lReceiver)
                 mailOk = False
             End If

@@ -200,6 +200,7 @@ Partial Public Class frmInvoiceMail
 
     Private Sub CreateCSV(ByVal lfilename As String, ByVal lSmark As String, ByVal lSuppcode As String, ByVal lCustName As String, ByVal lCustAltercode As String, ByVal lPicPack As String, ByVal lSbtype As String)
         Dim objWriter As StreamWriter = Nothing
+        Dim lRow As SqlDataReader = Nothing
         Try
             ' lPicPack and mTableName go into the SQL as written, and only lSmark has its quotes
             ' doubled. Style 103 gives dd/mm/yyyy, so InvDay is the first two characters, InvMonth
@@ -213,7 +214,7 @@ Partial Public Class frmInvoiceMail
                             " else i.cgst end as cgst,case when i.sgst is null then 0 else i.sgst end as sgst ,case when i.igst is null then 0 else i.igst end as igst,GSTvno" & _
                             " from (" & mTableName & " E inner join Item i on E.Itemc = i.Code) inner join Company c on i.CompCode = c.Code where E.qty+E.fqty > 0 Order By E.Srlno"
 
-            Dim lRow As SqlDataReader = gClsDA.GetRecords(mStrsql)
+            lRow = gClsDA.GetRecords(mStrsql)
 
             ' When there are no rows, no file is opened or written.
             If lRow.HasRows = True Then
@@ -287,6 +288,7 @@ Partial Public Class frmInvoiceMail
             ' WriteAllText overwrites the log, so it keeps only the latest failure and its SQL.
             CreateTextFile("ErrlogExcel.txt", mStrsql & vbNewLine & ex.Message)
         Finally
+            If lRow IsNot Nothing Then lRow.Close()
             If objWriter IsNot Nothing Then
                 objWriter.Close()
             End If
