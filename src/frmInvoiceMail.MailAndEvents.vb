@@ -122,11 +122,11 @@ Partial Public Class frmInvoiceMail
         End Try
         Return completed
     End Function
-    Private Sub frmStockMail_Activated(sender As Object, e As EventArgs) Handles Me.Activated
+    Private Sub frmInvoiceMail_Activated(sender As Object, e As EventArgs) Handles Me.Activated
         Me.WindowState = FormWindowState.Minimized
         ' The resize handler is called directly because setting the same state again may not raise
         ' Resize. Until the window is restored from the tray, every activation sends it back there.
-        frmStockMail_Resize(sender, e)
+        frmInvoiceMail_Resize(sender, e)
     End Sub
     Private Sub frmInvoiceMail_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
         If db.State = ConnectionState.Open Then
@@ -134,7 +134,7 @@ Partial Public Class frmInvoiceMail
         End If
         Me.Close()
     End Sub
-    Private Sub frmStockMail_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmInvoiceMail_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
 
         ' Of the processes named gAppName only this one is ended: another may be an instance that
         ' is still mailing.
@@ -159,7 +159,7 @@ Partial Public Class frmInvoiceMail
             MsgBox(ex.Message)
         End Try
     End Sub
-    Private Sub frmStockMail_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmInvoiceMail_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim mDayDiff As Integer
         Dim mSr As StreamReader
         Dim rightClickMenu As New ContextMenu()
@@ -188,10 +188,10 @@ Partial Public Class frmInvoiceMail
         End Try
 
 ' The dialog keeps reopening until ServerDetail.txt exists next to the executable.
-GetExcelPath:
+GetServerDetail:
         If Not System.IO.File.Exists(Application.StartupPath & "\ServerDetail.txt") Then
             ServerDetails.ShowDialog()
-            GoTo GetExcelPath
+            GoTo GetServerDetail
         End If
         Try
             If Connect() Then
@@ -365,12 +365,12 @@ GetExcelPath:
     End Sub
     Private Sub NotifyIcon_MouseDoubleClick(ByVal sender As Object, ByVal e As MouseEventArgs) Handles NotifyIcon.MouseDoubleClick
         ' A restored window stays up: activating it no longer sends it back to the tray.
-        RemoveHandler Me.Activated, AddressOf frmStockMail_Activated
+        RemoveHandler Me.Activated, AddressOf frmInvoiceMail_Activated
         Me.Show()
         Me.WindowState = FormWindowState.Normal
         Me.BringToFront()
     End Sub
-    Private Sub frmStockMail_Resize(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Resize
+    Private Sub frmInvoiceMail_Resize(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Resize
         If Me.WindowState = FormWindowState.Minimized Then
             ' Minimizing hides the window and leaves only the tray icon. A double-click on the
             ' icon restores the window.

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Whole runs, as the program joins them: its start (frmStockMail_Load) with the settings files
+''' Whole runs, as the program joins them: its start (frmInvoiceMail_Load) with the settings files
 ''' beside it, then Timer_Tick, which runs ExportInvoice and mails what it picks.
 ''' </summary>
 Public Class RunTests
@@ -42,7 +42,7 @@ Public Class RunTests
         WriteSettings(lHost, lFormat, lMailType)
         Dim lForm As New frmInvoiceMail
         mForms.Add(lForm)
-        Invoke(lForm, "frmStockMail_Load", lForm, EventArgs.Empty)
+        Invoke(lForm, "frmInvoiceMail_Load", lForm, EventArgs.Empty)
         lForm.Timer.Stop()
         If lByUpload Then Invoke(lForm, "btnUpload_Click", lForm.btnUpload, EventArgs.Empty) Else Tick(lForm)
         Return lForm
