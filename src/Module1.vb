@@ -6,7 +6,7 @@ Imports System.Security.Cryptography
 
 Module Module1
     Public db As New SqlConnection
-    Public gClsDA As New Class1
+    Public gClsDA As New ClsDA
 
     Public gServerName, gDBaseName, gUser As String
     Public gServerUserID As String

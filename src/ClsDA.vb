@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 ''' <summary>
 ''' Data access on Module1's db connection. Errors are not caught here: they reach the caller.
 ''' </summary>
-Public Class Class1
+Public Class ClsDA
 
     Public Function GetRecords(ByVal lSql As String) As SqlDataReader
         Dim lCmd As New SqlCommand(lSql, db)
