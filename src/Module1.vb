@@ -1,7 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Text
-Imports System.Object
 Imports System.Security.Cryptography
 
 Module Module1

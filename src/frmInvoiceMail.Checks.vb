@@ -3,7 +3,6 @@ Imports System.Net.NetworkInformation
 Imports System.Text.RegularExpressions
 
 Partial Public Class frmInvoiceMail
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Sends one 32-byte ping with a 1000 ms timeout. Any exception, such as a failed name lookup,

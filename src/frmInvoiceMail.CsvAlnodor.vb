@@ -1,6 +1,5 @@
 Imports System.Data.SqlClient
 Partial Public Class frmInvoiceMail
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Writes one "H" header record, then one "T" record per invoice line, to the partner's fixed

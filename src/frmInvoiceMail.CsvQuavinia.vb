@@ -1,5 +1,4 @@
 Partial Public Class frmInvoiceMail
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Writes one CSV line per invoice line in mTableName, after a header row. lPicPack is placed

@@ -4,7 +4,6 @@ Imports System.Text
 
 
 Partial Public Class frmInvoiceMail
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Writes the invoice lines from mTableName to an Excel workbook at lfilename. Any failure is

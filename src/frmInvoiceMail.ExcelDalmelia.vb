@@ -1,7 +1,6 @@
 Imports System.Data.SqlClient
 
 Partial Public Class frmInvoiceMail
-    Inherits System.Windows.Forms.Form
 
     Private Sub CreateExcel_DalmeliaGST(ByVal lfilename As String, ByVal lSmark As String, ByVal lPicPack As String)
         Dim mRowIndex As Long, mColCnt As Long

@@ -1,6 +1,5 @@
 Imports System.Data.SqlClient
 Partial Public Class frmInvoiceMail
-    Inherits System.Windows.Forms.Form
 
 
     ''' <summary>

@@ -3,7 +3,6 @@ Imports System.Data.SqlClient
 Imports System.Text.RegularExpressions
 
 Partial Public Class frmInvoiceMail
-    Inherits System.Windows.Forms.Form
 
     Private Sub ExportInvoice()
         Dim lRetried As Boolean = False

@@ -1,5 +1,3 @@
-Imports System.Web
-Imports System.Data.OleDb
 Imports System.IO
 Imports System.Net.Mail
 Imports System.Net
@@ -7,7 +5,6 @@ Imports System.Data.SqlClient
 Imports System.Linq
 
 Partial Public Class frmInvoiceMail
-    Inherits System.Windows.Forms.Form
 
     Private Function SMTPMail(ByVal lFileName() As String, ByVal lReceiver As String, Optional ByVal lDomain As String = "smtp.gmail.com") As Boolean
 

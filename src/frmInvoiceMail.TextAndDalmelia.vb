@@ -3,7 +3,6 @@ Imports System.Text
 Imports System.IO
 
 Partial Public Class frmInvoiceMail
-    Inherits System.Windows.Forms.Form
 
     Private Sub CreateText(ByVal lfilename As String, ByVal lSmark As String, ByVal lCustName As String, ByVal lCustAltercode As String, ByVal lPicPack As String, ByVal lSbtype As String)
         Dim ln As String = String.Empty

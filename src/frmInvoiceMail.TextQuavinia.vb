@@ -2,7 +2,6 @@ Imports System.Data.SqlClient
 Imports System.IO
 
 Partial Public Class frmInvoiceMail
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Appends one pipe-delimited line per invoice item to lfilename. Errors are not rethrown. They
