@@ -13,7 +13,6 @@ RetryExport:
         Dim lDRS As SqlDataReader
         Dim lDT As New DataTable
         Dim mValue As String = ""
-        Dim mCustID As String = ""
         Dim mCol As List(Of String)
         Dim mfName As String = ""
         Dim mPath As String = ""
@@ -25,20 +24,19 @@ RetryExport:
         Dim mCustType As String = ""
         Dim mCustState As String = ""
         Dim mI As Integer = 0
-        Dim mAlterCode As String = ""
+        Dim mGroupCode As String = ""
         Dim mCustVdt As String = ""
 
 
-        Dim mAllVtype As String = ""
-        Dim lOPdata As Boolean
-        Dim lOP As Integer
-        Dim pOP As String = ""
+        Dim mAllGSTVno As String = ""
+        Dim lMarkerFound As Boolean
+        Dim lMarkerSrl As Integer
+        Dim pDateFilter As String = ""
 
         Dim lc As String = ""
-        Dim l As Integer = 0
-        Dim m1 As String = "*.txt,*.csv,*.xlsx"
-        Dim mfext As String = ""
-        Dim mfBrName As String = ""
+        Dim mAttachTypes As String = "*.txt,*.csv,*.xlsx"
+        Dim mPendingFilter As String = ""
+        Dim mParentDir As String = ""
 
         ' Dots are removed so the name is a valid table name. For example, "Inv.App" gives
         ' "zzAutoMailInvInvApp".
@@ -46,9 +44,9 @@ RetryExport:
 
         ' The attachment folder is a sibling of mDir. For example, "C:\Data\Run" gives
         ' "C:\Data\AttachFile".
-        mfBrName = System.IO.Path.GetDirectoryName(mDir)
+        mParentDir = System.IO.Path.GetDirectoryName(mDir)
 
-        mPath = mfBrName & "\AttachFile"
+        mPath = mParentDir & "\AttachFile"
 
         If Not System.IO.Directory.Exists(mPath) Then
             System.IO.Directory.CreateDirectory(mPath)
@@ -126,8 +124,8 @@ RetryExport:
                 lDRS = gClsDA.GetRecords(_Command)
                 If lDRS.HasRows Then
                     lDRS.Read()
-                    lOPdata = True
-                    lOP = lDRS("Srl").ToString()
+                    lMarkerFound = True
+                    lMarkerSrl = lDRS("Srl").ToString()
                 End If
                 lDRS.Close()
             Else
@@ -135,18 +133,18 @@ RetryExport:
                 lDRS = gClsDA.GetRecords(_Command)
                 If lDRS.HasRows Then
                     lDRS.Read()
-                    lOPdata = True
-                    lOP = lDRS("Srl").ToString()
+                    lMarkerFound = True
+                    lMarkerSrl = lDRS("Srl").ToString()
                 End If
                 lDRS.Close()
             End If
 
             If mFormat.ToUpper = "CALVEVEX" Then
-                mfext = "sp1.Nom >= 0"
+                mPendingFilter = "sp1.Nom >= 0"
             ElseIf mFormat.ToUpper = "IXTALIN" Then
-                mfext = "sp1.WsDrCode > 0"
+                mPendingFilter = "sp1.WsDrCode > 0"
             Else
-                mfext = "sp1.NOP > 0"
+                mPendingFilter = "sp1.NOP > 0"
             End If
 
             ' A query is picked in this order: a nonzero MailStage, then a sync marker row from
@@ -154,7 +152,7 @@ RetryExport:
             ' requires customer ledger 'CL', trntype 'SB', a status other than 'C', a non-empty
             ' email address and invexport of E, C or Y.
             If MailStage <> 0 Then
-                pOP = " and Sp1.vdt>='01-Apr-2018' "
+                pDateFilter = " and Sp1.vdt>='01-Apr-2018' "
 
                 _Command = "Select  sp1.vdt as vdt,sp1.vtyp as vtype,sp1.vno as vno," &
                      "case when sp1.GSTvno is null or sp1.GSTvno='' then convert(nvarchar(10),sp1.vno) else sp1.GSTvno end as GSTvno,a.name as custname," &
@@ -163,23 +161,23 @@ RetryExport:
                      "left join acmextra ae with(nolock) on (a.code=ae.code and a.slcd=ae.slcd) " &
                      "where  isnull(sp1.FrBr,'') <> 'Y' " &
                      "and a.slcd='CL' and sp1.trntype='SB' and sp1.status <> 'C' and isnull(a.Email,'') <> '' and a.invexport in ('E','C','Y') " &
-                     pOP & " order by Code"
+                     pDateFilter & " order by Code"
 
-            ElseIf lOPdata Then
-                pOP = " and Sp1.vdt>='01-Apr-2018'"
+            ElseIf lMarkerFound Then
+                pDateFilter = " and Sp1.vdt>='01-Apr-2018'"
 
                 _Command = "Select  sp1.vdt as vdt,sp1.vtyp as vtype,sp1.vno as vno," &
                     "case when sp1.GSTvno is null or sp1.GSTvno='' then convert(nvarchar(10),sp1.vno) else sp1.GSTvno end as GSTvno,a.name as custname," &
                     "a.altercode as custaltercode,sp1.Amt as Amount,a.code as Code,a.serieslock as SeriesLock,a.Email as emailId,a.invexport,a.sbtype as type,ae.city as State from acm a  " &
                     "with (nolock) inner join salepurchase1 sp1 with (nolock) on (sp1.Acno=a.code) " &
                     "left join acmextra ae with(nolock) on (a.code=ae.code and a.slcd=ae.slcd) " &
-                     "where sp1.Synctag >= " & lOP & " and isnull(sp1.FrBr,'') <> 'Y' " &
+                     "where sp1.Synctag >= " & lMarkerSrl & " and isnull(sp1.FrBr,'') <> 'Y' " &
                      "and a.slcd='CL' and sp1.trntype='SB' and sp1.status <> 'C' and isnull(a.Email,'') <>'' and a.invexport in ('E','C','Y') " &
-                     pOP & " order by Code"
+                     pDateFilter & " order by Code"
 
             ElseIf lTradeName = "CALRADOR" Then
                 ' This branch takes only invoices dated today that have a DeliverBy value.
-                pOP = " and Sp1.vdt='" & Format(Now, "dd-MMM-yyyy") & "' "
+                pDateFilter = " and Sp1.vdt='" & Format(Now, "dd-MMM-yyyy") & "' "
                 _Command = "Select  sp1.vdt   as vdt,sp1.vtyp as vtype,sp1.vno as vno," &
                     "case when sp1.GSTvno is null or sp1.GSTvno='' then convert(nvarchar(10),sp1.vno) else sp1.GSTvno end as GSTvno,a.name as custname," &
                     "a.altercode as custaltercode,sp1.Amt as Amount,a.code as Code,a.serieslock as SeriesLock,a.Email as emailId,a.invexport,a.sbtype as type,ae.city as State from acm a  " &
@@ -189,43 +187,43 @@ RetryExport:
                      "where isnull(sp1.FrBr,'') <> 'Y' " &
                      "and a.slcd='CL' and sp1.trntype='SB'and sp1.status <> 'C' and isnull(a.Email,'') <>'' " &
                      "and Se.DeliverBy <> '' and a.invexport in ('E','C','Y') " &
-                     pOP & " order by Code"
+                     pDateFilter & " order by Code"
             Else
 
 
-                pOP = " and Sp1.vdt>='01-Nov-2018' "
+                pDateFilter = " and Sp1.vdt>='01-Nov-2018' "
                 _Command = "Select  sp1.vdt as vdt,sp1.vtyp as vtype,sp1.vno as vno," &
                     "case when sp1.GSTvno is null or sp1.GSTvno='' then convert(nvarchar(10),sp1.vno) else sp1.GSTvno end as GSTvno,a.name as custname," &
                     "a.altercode as custaltercode,sp1.Amt as Amount,a.code as Code,a.serieslock as SeriesLock,a.Email as emailId,a.invexport,a.sbtype as type,ae.city as State from acm a  " &
                     "with (nolock) inner join salepurchase1 sp1 with (nolock) on (sp1.Acno=a.code) " &
                     "left join acmextra ae with(nolock) on (a.code=ae.code and a.slcd=ae.slcd) " &
-                     "where  " & mfext &
+                     "where  " & mPendingFilter &
                      "  and isnull(sp1.FrBr,'') <> 'Y' " &
                      "and a.slcd='CL' and sp1.trntype='SB' and sp1.status <> 'C' and isnull(a.Email,'') <>'' and a.invexport in ('E','C','Y') " &
-                     pOP & " order by Code"
+                     pDateFilter & " order by Code"
             End If
 
             lDT = gClsDA.ExecuteDataTable(_Command)
             If lDT.Rows.Count > 0 Then
                 For I As Integer = 0 To lDT.Rows.Count
                     If mI = 0 Then
-                        mAlterCode = lDT.Rows(mI)("Code").ToString
+                        mGroupCode = lDT.Rows(mI)("Code").ToString
 
                     End If
                     If lDT.Rows.Count > mI Then
                         lc = lDT.Rows(mI)("Code").ToString
                     End If
-                    ' At this point mCustCode, mMailID and mAllVtype still hold the previous
+                    ' At this point mCustCode, mMailID and mAllGSTVno still hold the previous
                     ' customer's values, because they are set only further down. Moving those
-                    ' assignments above this block would mail the wrong customer. mAllVtype is
+                    ' assignments above this block would mail the wrong customer. mAllGSTVno is
                     ' empty until an invoice of a new group has been read.
-                    If mAllVtype <> "" And (lc <> mAlterCode Or lDT.Rows.Count = mI) Then
+                    If mAllGSTVno <> "" And (lc <> mGroupCode Or lDT.Rows.Count = mI) Then
                         mCol = New List(Of String)
                         lblMsg.Text = "Sending Mail... " & System.IO.Path.GetFileName(mFilename)
 
                         ' The Contains test looks for the file extension inside the pattern list
                         ' text, so ".txt", ".csv" and ".xlsx" all match.
-                        For Each item In System.IO.Directory.GetFiles(mPath, "*.*", IO.SearchOption.AllDirectories).Where(Function(f As String) m1.Contains(IO.Path.GetExtension(f)))
+                        For Each item In System.IO.Directory.GetFiles(mPath, "*.*", IO.SearchOption.AllDirectories).Where(Function(f As String) mAttachTypes.Contains(IO.Path.GetExtension(f)))
                             Dim mLCustAlt As String = Path.GetFileNameWithoutExtension(item)
                             ' Attachments are matched to a customer by the text after the last
                             ' underscore in the file name. For example, GSTVno "SB-0042" and code
@@ -260,16 +258,16 @@ RetryExport:
 
                             ' The invoices are found by the same number the selection gave them, the
                             ' voucher number where the GST number is empty.
-                            gClsDA.InsertUpdateDeleteRecord("update salepurchase1 set FrBr='Y' where case when GSTvno is null or GSTvno='' then convert(nvarchar(10),vno) else GSTvno end in( " & mAllVtype.Substring(1) & ")")
+                            gClsDA.InsertUpdateDeleteRecord("update salepurchase1 set FrBr='Y' where case when GSTvno is null or GSTvno='' then convert(nvarchar(10),vno) else GSTvno end in( " & mAllGSTVno.Substring(1) & ")")
                         End If
                         ' This is cleared whether or not the mail went out, so the next group
                         ' starts with only its own invoice numbers.
-                        mAllVtype = ""
+                        mAllGSTVno = ""
 
                         If mI >= lDT.Rows.Count Then
                             Exit For
                         End If
-                        mAlterCode = lDT.Rows(mI)("Code").ToString
+                        mGroupCode = lDT.Rows(mI)("Code").ToString
                     End If
 
                     lblMsg.Text = "Please Wait Sending Mail..."
@@ -320,7 +318,7 @@ RetryExport:
                     ' eight digits in ddMMyyyy order.
                     mCustVdt = Regex.Replace(Format(lDT.Rows(mI)("vdt"), "dd-MM-yyyy"), "-", "")
 
-                    mAllVtype = mAllVtype & ",'" & lDT.Rows(mI)("GSTVno").ToString.Replace("'", "''") & "'"
+                    mAllGSTVno = mAllGSTVno & ",'" & lDT.Rows(mI)("GSTVno").ToString.Replace("'", "''") & "'"
 
                     mfName = lDT.Rows(mI)("GSTVno").ToString.Replace("-", "_") & "_" & mCustCode
 
