@@ -24,12 +24,11 @@ Partial Public Class frmInvoiceMail
 
     Function ValidateEmailAddress(emailaddress As String) As Boolean
         Try
-            Dim emailexp As String = emailaddress
             ' The whole text is one address, or a list of them split by ',' or ';' (the form the
             ' callers pass), with nothing else around them.
             Dim lAddress As String = "\w+([.+-]\w+)*@\w+([.-]\w+)*\.[a-zA-Z]{2,}"
-            Dim objAlphaPattern As Regex = New Regex("^" & lAddress & "([;,]" & lAddress & ")*[;,]?$")
-            If objAlphaPattern.IsMatch(emailexp) Then
+            Dim objEmailPattern As Regex = New Regex("^" & lAddress & "([;,]" & lAddress & ")*[;,]?$")
+            If objEmailPattern.IsMatch(emailaddress) Then
                 Return True
             End If
             Return False

@@ -9,7 +9,7 @@ Partial Public Class frmInvoiceMail
     Private Function SMTPMail(ByVal lFileName() As String, ByVal lReceiver As String, Optional ByVal lDomain As String = "smtp.gmail.com") As Boolean
 
         Dim LnewMsg As New System.Web.Mail.MailMessage
-        Dim Lmsg As System.Web.Mail.MailAttachment
+        Dim lAttachment As System.Web.Mail.MailAttachment
         Dim mAttachment As String = ""
 
         ' An empty receiver throws here, before the Try, so the caller gets the exception. Only
@@ -45,8 +45,8 @@ Partial Public Class frmInvoiceMail
                     ' File names are collected so that the error log shows which attachments were
                     ' in the failed message.
                     mAttachment = mAttachment & Path.GetFileName(newFileName) & vbNewLine
-                    Lmsg = New System.Web.Mail.MailAttachment(newFileName)
-                    LnewMsg.Attachments.Add(Lmsg)
+                    lAttachment = New System.Web.Mail.MailAttachment(newFileName)
+                    LnewMsg.Attachments.Add(lAttachment)
                 Next
                 System.Web.Mail.SmtpMail.SmtpServer = lDomain
                 System.Web.Mail.SmtpMail.Send(LnewMsg)
@@ -157,11 +157,11 @@ Partial Public Class frmInvoiceMail
         End Try
     End Sub
     Private Sub frmInvoiceMail_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim mDayDiff As Integer
+        Dim mMinutes As Integer
         Dim mSr As StreamReader
         Dim rightClickMenu As New ContextMenu()
         Timer.Enabled = False
-        mDayDiff = 1
+        mMinutes = 1
 
         Try
             If CheckForInternetConnection() = False Then
@@ -232,7 +232,7 @@ GetServerDetail:
             ' entry between commas.
             If lines.Length > 0 Then
                 For Each tempEmail As String In lines
-                    mccEmail = mccEmail & "," & tempEmail.ToString
+                    mccEmail = mccEmail & "," & tempEmail
                 Next
                 mccEmail = mccEmail.Substring(1)
             End If
@@ -240,25 +240,25 @@ GetServerDetail:
                 mccEmail = ""
             End If
             Try
-                mDayDiff = 0
+                mMinutes = 0
                 ' The first line of Interval.txt is minutes, and anything below 1 is raised to 1.
                 ' For example, 5 gives 5 * 60000 = 300000 ms. A missing file gives one minute. A
                 ' non-numeric first line ends in the message box below.
                 mSr = My.Computer.FileSystem.OpenTextFileReader(My.Application.Info.DirectoryPath & "\Interval.txt")
-                mDayDiff = mSr.ReadLine()
+                mMinutes = mSr.ReadLine()
                 mMailType = mSr.ReadLine()
                 mSr.Close()
                 If mMailType = Nothing Then
                     mMailType = "$$$$"
                 End If
-                If mDayDiff < 1 Then
-                    mDayDiff = 1
+                If mMinutes < 1 Then
+                    mMinutes = 1
                 End If
-                mInterval = mDayDiff * 60000
+                mInterval = mMinutes * 60000
             Catch fnfEx As FileNotFoundException
                 mInterval = 60000
             Catch ex As Exception
-                MsgBox(ex.Message.ToString)
+                MsgBox(ex.Message)
             End Try
 
             mDir = My.Application.Info.DirectoryPath & "\ErrLog"
@@ -271,13 +271,13 @@ GetServerDetail:
             Timer.Interval = 5000
             Timer.Start()
         Catch fnfEx As FileNotFoundException
-            MsgBox(fnfEx.Message.ToString)
+            MsgBox(fnfEx.Message)
         Catch ex As Exception
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
     End Sub
     Private Sub DeleteOldLogFiles()
-        Dim currentFiles As String()
+        Dim lPatterns As String()
         Try
             Dim mDirPath As String = (My.Application.Info.DirectoryPath & "\ErrLog")
             Dim newFiles = New List(Of String)()
@@ -285,8 +285,8 @@ GetServerDetail:
             ' only today's logs remain.
             Dim avoidDate As DateTime = Convert.ToDateTime(DateTime.Now.ToString("dd-MMM-yyyy"))
 
-            currentFiles = New String() {"*.json", "*.txt", "*.csv", "*.xls", "*.xlxs"}
-            For Each mExtension In currentFiles
+            lPatterns = New String() {"*.json", "*.txt", "*.csv", "*.xls", "*.xlxs"}
+            For Each mExtension In lPatterns
                 newFiles.AddRange(System.IO.Directory.GetFiles(mDirPath, "*" & mExtension, System.IO.SearchOption.AllDirectories).ToList)
             Next
 
