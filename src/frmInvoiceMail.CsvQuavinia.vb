@@ -6,8 +6,7 @@ Partial Public Class frmInvoiceMail
     ''' ErrlogCSV_Medica.txt instead of being raised.
     ''' </summary>
     Private Sub CreateCSV_Quavinia(ByVal lfilename As String, ByVal lPicPack As String)
-        Dim Myfile As System.IO.StreamWriter
-        Myfile = Nothing
+        Dim Myfile As System.IO.StreamWriter = Nothing
         Dim lrd As SqlClient.SqlDataReader = Nothing
         Try
             Dim Inputstr As String

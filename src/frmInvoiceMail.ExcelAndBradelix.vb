@@ -21,7 +21,7 @@ Partial Public Class frmInvoiceMail
 
         Dim larrHeading() As String
         ' Only columns 0 to 28 are filled and written. More than 100001 line items would raise an
-        ' out-of-range error, which the Catch at 141 logs.
+        ' out-of-range error, which the Catch logs.
         Dim larrdata(100000, 34) As Object
         Try
 
@@ -189,7 +189,7 @@ Partial Public Class frmInvoiceMail
     ''' GSTIN held in mGstin.
     ''' </summary>
     Private Sub CreateCSV_BradelixFinal(ByVal lfilename As String, ByVal lSmark As String, ByVal lPicPack As String)
-        Dim stream2 As StreamWriter = Nothing
+        Dim objWriter As StreamWriter = Nothing
         Dim rsG As SqlDataReader = Nothing
         Dim lgRow As String
 
@@ -224,7 +224,7 @@ Partial Public Class frmInvoiceMail
 
                 ' The file is opened in append mode, so an existing file gets a second header and
                 ' its rows added below. ASCII encoding writes non-ASCII characters as "?".
-                stream2 = My.Computer.FileSystem.OpenTextFileWriter(lfilename, True, Encoding.ASCII)
+                objWriter = My.Computer.FileSystem.OpenTextFileWriter(lfilename, True, Encoding.ASCII)
 
                 ' The data columns must follow this exact order. "itemcode" carries BarCode,
                 ' "scheme" carries hsamt plus ScmPerAmt, and "netamt" carries the invoice total
@@ -233,7 +233,7 @@ Partial Public Class frmInvoiceMail
                         "itemvalue,qnty,free,scheme,cd,disc,cnno,cnamount,add,netamt,upc,duedate,ptr," & _
                         "sgstper,sgstamt,cgstper,cgstamt,igstper,igstamt,cessper,cessamt,hsncode,gstin,ewbno"
 
-                stream2.WriteLine(lgRow)
+                objWriter.WriteLine(lgRow)
 
                 Do While rsG.Read
 
@@ -282,7 +282,7 @@ Partial Public Class frmInvoiceMail
                     ' Names and pack are quoted when they hold a comma, a quote or a line break.
                     ' Apostrophes anywhere in the line become backticks.
                     lgRow = Replace(lgRow, "'", "`")
-                    stream2.WriteLine(lgRow)
+                    objWriter.WriteLine(lgRow)
                 Loop
 
             End If
@@ -292,8 +292,8 @@ Partial Public Class frmInvoiceMail
             CreateTextFile("Errlog_DalmeliaGST.txt", mStrsql & vbCrLf + ex.Message)
         Finally
             If rsG IsNot Nothing Then rsG.Close()
-            If stream2 IsNot Nothing Then
-                stream2.Close()
+            If objWriter IsNot Nothing Then
+                objWriter.Close()
             End If
 
         End Try

@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 Partial Public Class frmInvoiceMail
 
     Private Sub CreateExcel_DalmeliaGST(ByVal lfilename As String, ByVal lSmark As String, ByVal lPicPack As String)
-        Dim mRowIndex As Long, mColCnt As Long
+        Dim mRowIndex As Long, mRowCnt As Long
         Dim lRecPointer As SqlDataReader = Nothing
         Dim xlApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim xlWrkBk As Microsoft.Office.Interop.Excel.Workbook = Nothing
@@ -39,7 +39,7 @@ Partial Public Class frmInvoiceMail
             ' "AJ" is column 36. It must match the 36 headers and the filled indexes 0 to 35, so
             ' change all three together.
             lColHead = "AJ"
-            mRowIndex = 1 : mColCnt = 0
+            mRowIndex = 1 : mRowCnt = 0
             ' The header order must follow the DataArray column indexes below.
             ColHead = {"billno", "billdate", "srno", "itemcode", "itemdescription", "packing", "manf", _
                        "companyname", "batchno", "expdt", "rate", "mrp", "itemvalue", "qnty", "free", "scheme", "cd", _
@@ -55,46 +55,46 @@ Partial Public Class frmInvoiceMail
                 xlWrkSheet1 = xlApp.Sheets(1)
                 With xlWrkSheet1
                     Do While lRecPointer.Read
-                        DataArray(mColCnt, 0) = lRecPointer("billno")
-                        DataArray(mColCnt, 1) = lRecPointer("billdate")
-                        DataArray(mColCnt, 2) = lRecPointer("srno")
-                        DataArray(mColCnt, 3) = lRecPointer("BarCode")
-                        DataArray(mColCnt, 4) = lRecPointer("ItName")
-                        DataArray(mColCnt, 5) = lRecPointer("pack")
-                        DataArray(mColCnt, 6) = lRecPointer("manf")
-                        DataArray(mColCnt, 7) = lRecPointer("companyname")
-                        DataArray(mColCnt, 8) = lRecPointer("batchno")
+                        DataArray(mRowCnt, 0) = lRecPointer("billno")
+                        DataArray(mRowCnt, 1) = lRecPointer("billdate")
+                        DataArray(mRowCnt, 2) = lRecPointer("srno")
+                        DataArray(mRowCnt, 3) = lRecPointer("BarCode")
+                        DataArray(mRowCnt, 4) = lRecPointer("ItName")
+                        DataArray(mRowCnt, 5) = lRecPointer("pack")
+                        DataArray(mRowCnt, 6) = lRecPointer("manf")
+                        DataArray(mRowCnt, 7) = lRecPointer("companyname")
+                        DataArray(mRowCnt, 8) = lRecPointer("batchno")
                         ' The leading apostrophe makes Excel keep the expiry as text instead of
                         ' converting it to a date.
-                        DataArray(mColCnt, 9) = "'" & lRecPointer("Expdt")
-                        DataArray(mColCnt, 10) = lRecPointer("Rate")
-                        DataArray(mColCnt, 11) = lRecPointer("MRP")
-                        DataArray(mColCnt, 12) = lRecPointer("itemvalue")
-                        DataArray(mColCnt, 13) = lRecPointer("qnty")
-                        DataArray(mColCnt, 14) = lRecPointer("fqty")
-                        DataArray(mColCnt, 15) = lRecPointer("ScmPerAmt")
-                        DataArray(mColCnt, 16) = lRecPointer("cd")
-                        DataArray(mColCnt, 17) = lRecPointer("disc")
-                        DataArray(mColCnt, 18) = lRecPointer("cnno")
-                        DataArray(mColCnt, 19) = lRecPointer("cnamount")
-                        DataArray(mColCnt, 20) = lRecPointer("add")
-                        DataArray(mColCnt, 21) = lRecPointer("InvNetAmt")
-                        DataArray(mColCnt, 22) = lRecPointer("upc")
-                        DataArray(mColCnt, 23) = lRecPointer("duedate")
-                        DataArray(mColCnt, 24) = lRecPointer("ptr")
-                        DataArray(mColCnt, 25) = lRecPointer("SGST")
-                        DataArray(mColCnt, 26) = lRecPointer("SGSTAmt")
-                        DataArray(mColCnt, 27) = lRecPointer("CGST")
-                        DataArray(mColCnt, 28) = lRecPointer("CGSTAmt")
-                        DataArray(mColCnt, 29) = lRecPointer("IGST")
-                        DataArray(mColCnt, 30) = lRecPointer("IGSTAmt")
-                        DataArray(mColCnt, 31) = lRecPointer("CESSPer")
-                        DataArray(mColCnt, 32) = lRecPointer("CESSAmt")
-                        DataArray(mColCnt, 33) = lRecPointer("HSNCode")
-                        DataArray(mColCnt, 34) = lRecPointer("gstin")
-                        DataArray(mColCnt, 35) = lRecPointer("ewbno")
+                        DataArray(mRowCnt, 9) = "'" & lRecPointer("Expdt")
+                        DataArray(mRowCnt, 10) = lRecPointer("Rate")
+                        DataArray(mRowCnt, 11) = lRecPointer("MRP")
+                        DataArray(mRowCnt, 12) = lRecPointer("itemvalue")
+                        DataArray(mRowCnt, 13) = lRecPointer("qnty")
+                        DataArray(mRowCnt, 14) = lRecPointer("fqty")
+                        DataArray(mRowCnt, 15) = lRecPointer("ScmPerAmt")
+                        DataArray(mRowCnt, 16) = lRecPointer("cd")
+                        DataArray(mRowCnt, 17) = lRecPointer("disc")
+                        DataArray(mRowCnt, 18) = lRecPointer("cnno")
+                        DataArray(mRowCnt, 19) = lRecPointer("cnamount")
+                        DataArray(mRowCnt, 20) = lRecPointer("add")
+                        DataArray(mRowCnt, 21) = lRecPointer("InvNetAmt")
+                        DataArray(mRowCnt, 22) = lRecPointer("upc")
+                        DataArray(mRowCnt, 23) = lRecPointer("duedate")
+                        DataArray(mRowCnt, 24) = lRecPointer("ptr")
+                        DataArray(mRowCnt, 25) = lRecPointer("SGST")
+                        DataArray(mRowCnt, 26) = lRecPointer("SGSTAmt")
+                        DataArray(mRowCnt, 27) = lRecPointer("CGST")
+                        DataArray(mRowCnt, 28) = lRecPointer("CGSTAmt")
+                        DataArray(mRowCnt, 29) = lRecPointer("IGST")
+                        DataArray(mRowCnt, 30) = lRecPointer("IGSTAmt")
+                        DataArray(mRowCnt, 31) = lRecPointer("CESSPer")
+                        DataArray(mRowCnt, 32) = lRecPointer("CESSAmt")
+                        DataArray(mRowCnt, 33) = lRecPointer("HSNCode")
+                        DataArray(mRowCnt, 34) = lRecPointer("gstin")
+                        DataArray(mRowCnt, 35) = lRecPointer("ewbno")
 
-                        mColCnt = mColCnt + 1
+                        mRowCnt = mRowCnt + 1
                         mRowIndex = mRowIndex + 1
                     Loop
 

@@ -9,12 +9,10 @@ Partial Public Class frmInvoiceMail
     ''' </summary>
     Private Sub CreateExcel_Quavinia(ByVal lfilename As String, lPicPack As String)
         Dim larray(200000, 74)
-        Dim llastrow As Long
-        Dim xlsheet As Microsoft.Office.Interop.Excel.Worksheet
         Dim objWorkBook1 As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim ObjExcel As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim objWorksheet1 As Microsoft.Office.Interop.Excel.Worksheet = Nothing
-        Dim ojb = Nothing
+        Dim objFSO = Nothing
         Dim pdrStocks As SqlDataReader = Nothing
         Try
             ' Single quotes are doubled only for mCompname and mGstin, because they sit inside SQL
@@ -24,7 +22,7 @@ Partial Public Class frmInvoiceMail
             ' 1234.56 gives 1235.00. Qty and Fqty are divided by the item unit and cut to int, so
             ' 25 with a unit of 10 gives 2. Expiry takes its first two and last two characters, so
             ' 0326 gives 01-03-2026. Lines with no billed or free quantity are dropped.
-            mStrSql = "select 'RALLEVIO' as CNick,'" & Replace(mCompname, "'", "''") & "' as Vendor,a.Altercode as CUCode,a.Name as Customer,ar.Name as AreaName,ae.city,ae.pin,E.GSTvno,Convert(nvarchar,(E.vdt),103) as vdt " & _
+            mStrsql = "select 'RALLEVIO' as CNick,'" & Replace(mCompname, "'", "''") & "' as Vendor,a.Altercode as CUCode,a.Name as Customer,ar.Name as AreaName,ae.city,ae.pin,E.GSTvno,Convert(nvarchar,(E.vdt),103) as vdt " & _
                         ",'' as [Ordno],'' as [Orddt]" & _
                         ",'' as Transport,0 as Freight,'FALSE' as Paid,'' as LRNO,'' as LRDate,convert(int,a.CrLimitLock) as CreditDays" & _
                         ",0 as AD,0 as LS,0 as TX ,(select convert(decimal(18,2),round(sum(netamt+taxamt),0)) from " & mTableName & ") as TotInvAmt" & _
@@ -59,7 +57,7 @@ Partial Public Class frmInvoiceMail
                         " left join Master ar with(nolock) on a.area=ar.code and ar.slcd='AR' left join AcmExtra ae with(nolock) on ae.Code=a.code and ae.slcd='CL' " & _
                         " left join Rack r with(nolock) on (i.Location=r.Rack) where E.qty+E.fqty > 0 Order By r.Row,r.Rack "
 
-            pdrStocks = gClsDA.GetRecords(mStrSql)
+            pdrStocks = gClsDA.GetRecords(mStrsql)
             Dim Myendcolumn As String
             Myendcolumn = "BR"
             Dim n As Long = 1
@@ -74,17 +72,14 @@ Partial Public Class frmInvoiceMail
                                         "MRP", "WPPer", "OctroiPer", "SchRate", "SchPer", "CDPer", "TDPer", "CSTPer", "VATPer", "INetAmt", "Remark", "LOCA", "LOCN", _
                                         "KeepWatch", "DivNick", "MyTypeId", "MyItemNo", "PTS", "Barcode", "VGSTIN", "CGSTIN", "HSNCode", "IGSTPer", "IGSTAmt", "CGSTPer", "CGSTAmt", "SGSTPer", "SGSTAmt", "GCCESSPer", "GCCESSAmt", "UR", "EWBN", "MCode"}
             If pdrStocks.HasRows = True Then
-                ojb = CreateObject("Scripting.FileSystemObject")
+                objFSO = CreateObject("Scripting.FileSystemObject")
 
-                Dim gGui As Guid
                 ' The Excel Application object is created from its COM class id rather than
                 ' through an Office-specific ProgID.
-                gGui = New Guid("00024500-0000-0000-C000-000000000046")
-                ObjExcel = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(gGui)), Microsoft.Office.Interop.Excel.Application)
+                ObjExcel = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(New Guid("00024500-0000-0000-C000-000000000046"))), Microsoft.Office.Interop.Excel.Application)
 
                 objWorkBook1 = ObjExcel.Workbooks.Add()
                 objWorksheet1 = ObjExcel.Sheets(1)
-                xlsheet = objWorksheet1
 
                 ' IntRowCount is the zero-based array row being filled. n starts at 1 for the
                 ' header, so after the loop it is the last sheet row: data rows plus 1.
@@ -167,7 +162,7 @@ Partial Public Class frmInvoiceMail
                 Loop
                 ' Writing the whole array in one assignment avoids one COM call per cell. Data
                 ' starts at row 2 because row 1 holds the header.
-                xlsheet.Range("A2").Resize(n, 74).Value = larray
+                objWorksheet1.Range("A2").Resize(n, 74).Value = larray
                 ' Borders cover rows 1 through n, which is the header plus every data row.
                 DrawBoxes(objWorksheet1, "A1:" & Myendcolumn & CStr(n))
                 objWorksheet1.Range("A1:" & Myendcolumn & "1").Value = MyHeader
@@ -178,14 +173,12 @@ Partial Public Class frmInvoiceMail
                 objWorksheet1.Range("A1:" & Myendcolumn & "1").Font.Size = 11
                 objWorksheet1.Range("A" & ":" & Myendcolumn & "").EntireColumn.AutoFit()
 
-                xlsheet = Nothing
-
                 Setting(objWorksheet1, objWorkBook1, ObjExcel, 1)
 
                 ' An existing file is removed first, so SaveAs always writes a fresh workbook at
                 ' this name.
-                If ojb.FileExists(lfilename) = True Then
-                    ojb.DeleteFile(lfilename)
+                If objFSO.FileExists(lfilename) = True Then
+                    objFSO.DeleteFile(lfilename)
                 End If
 
                 objWorkBook1.SaveAs(lfilename)
@@ -198,10 +191,10 @@ Partial Public Class frmInvoiceMail
         Catch ex As Exception
             ' The SQL text is logged together with the message so that a failing query can be run
             ' again by hand.
-            Call CreateTextFile("ErrlogExcel_Medica.txt", mStrSql + vbCrLf + ex.Message)
+            Call CreateTextFile("ErrlogExcel_Medica.txt", mStrsql + vbCrLf + ex.Message)
         Finally
             If pdrStocks IsNot Nothing Then pdrStocks.Close()
-            ojb = Nothing
+            objFSO = Nothing
 
             ' After a successful save both objects are already Nothing. This cleanup only acts
             ' when an error stopped the method partway, and it prevents a hidden Excel instance

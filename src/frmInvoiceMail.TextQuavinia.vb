@@ -8,7 +8,7 @@ Partial Public Class frmInvoiceMail
     ''' go to ErrlogText_Medica.txt with the SQL text.
     ''' </summary>
     Private Sub CreateText_Quavinia(ByVal lfilename As String, ByVal lPicPack As String)
-        Dim lstncreditnotetextfile As StreamWriter = Nothing
+        Dim lTextFile As StreamWriter = Nothing
         Dim lMasterRs As SqlDataReader = Nothing
         Try
             ' Only mCompname and mGstin have single quotes doubled. mTableName and lPicPack are
@@ -34,7 +34,7 @@ Partial Public Class frmInvoiceMail
             If lMasterRs.HasRows Then
                 ' The append flag is True, so running this again for the same invoice adds
                 ' duplicate lines to an existing file.
-                lstncreditnotetextfile = My.Computer.FileSystem.OpenTextFileWriter(lfilename, True, System.Text.Encoding.ASCII)
+                lTextFile = My.Computer.FileSystem.OpenTextFileWriter(lfilename, True, System.Text.Encoding.ASCII)
                 While lMasterRs.Read
                     ' The field order here is the import format, and each name must match a SQL
                     ' alias above. Adding, removing or moving a field shifts every later column
@@ -113,7 +113,7 @@ Partial Public Class frmInvoiceMail
                     ' Single quotes in any field become backticks. Pipes inside data are left as
                     ' they are.
                     lstr = Replace(lstr, "'", "`")
-                    lstncreditnotetextfile.WriteLine(lstr)
+                    lTextFile.WriteLine(lstr)
                 End While
             End If
             lMasterRs.Close()
@@ -123,8 +123,8 @@ Partial Public Class frmInvoiceMail
             CreateTextFile("ErrlogText_Medica.txt", mStrsql & vbCrLf & ex.Message)
         Finally
             If lMasterRs IsNot Nothing Then lMasterRs.Close()
-            If lstncreditnotetextfile IsNot Nothing Then
-                lstncreditnotetextfile.Close()
+            If lTextFile IsNot Nothing Then
+                lTextFile.Close()
             End If
         End Try
     End Sub
