@@ -285,7 +285,7 @@ GetServerDetail:
             ' only today's logs remain.
             Dim avoidDate As DateTime = Convert.ToDateTime(DateTime.Now.ToString("dd-MMM-yyyy"))
 
-            lPatterns = New String() {"*.json", "*.txt", "*.csv", "*.xls", "*.xlxs"}
+            lPatterns = New String() {"*.json", "*.txt", "*.csv", "*.xls", "*.xlsx"}
             For Each mExtension In lPatterns
                 newFiles.AddRange(System.IO.Directory.GetFiles(mDirPath, "*" & mExtension, System.IO.SearchOption.AllDirectories).ToList)
             Next
