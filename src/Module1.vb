@@ -13,7 +13,7 @@ Module Module1
 
     Public Function Connect() As Boolean
         On Error GoTo ErrHandler
-        Dim ServerName, DBaseName, UserID, PassWord As String
+        Dim ServerName, DBaseName As String
 
         Dim sr As StreamReader = My.Computer.FileSystem.OpenTextFileReader(My.Application.Info.DirectoryPath & "\ServerName.txt")
         ServerName = sr.ReadLine

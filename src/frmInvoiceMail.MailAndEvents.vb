@@ -159,7 +159,6 @@ Partial Public Class frmInvoiceMail
     Private Sub frmInvoiceMail_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim mMinutes As Integer
         Dim mSr As StreamReader
-        Dim rightClickMenu As New ContextMenu()
         Timer.Enabled = False
         mMinutes = 1
 

@@ -16,7 +16,6 @@ Partial Public Class frmInvoiceMail
     Dim mMailType As String = "$$$$"
     Dim mTableName As String
     Public gAppName As String = ""
-    Dim mTradeName As Object = ""
     Dim mDomainName As Object = ""
     Dim mDir As String = ""
     Dim mccEmail As String
